@@ -52,8 +52,6 @@ Namespace SaveAsPDFPro
 
         SaveSetting(YSUtil_GetAppTitle, "SaveAsPDFPro", "LastSavedFilePath", ProcessInfo.SavedFileName)
 
-        ProcessInfo.ErrorText = String.Empty
-
       Else
         ProcessInfo.ErrorText = "Email is Nothing"
       End If
@@ -363,7 +361,7 @@ Namespace SaveAsPDFPro
 
       LineOfError = 46
 
-      ProcessInfo.ErrorText = String.Empty
+      If CreateAFileSuccessful Then ProcessInfo.ErrorText = String.Empty
 
       Return CreateAFileSuccessful
 
@@ -530,6 +528,34 @@ PROC_ERR:
     Public Shared Event ProgressName As ProgressNameEventHandler
     Public Shared Event ProgressCount As ProgressCountEventHandler
     Public Shared Event UpdateRule As UpdateRuleEventHandler
+    Public Delegate Sub ProgressNameEventHandler(ByVal FileName As String)
+    Public Delegate Sub ProgressCountEventHandler(ByVal FileCount As Integer)
+    Public Delegate Sub UpdateRuleEventHandler(ByVal rule As SaveAsPDFShared.CRule)
+
+    ''' <summary>
+    ''' What a worker is handed for one mail. The four attachment lists are made by whoever starts
+    ''' the conversion.
+    ''' </summary>
+    Public Structure PassProccesStut
+      Public ProcessNumber As Integer
+      Public Rule As SaveAsPDFShared.CRule
+      Public SavedFileName As String
+      Public Engine As ElnetoInterfaceEngine.IEngineAPI
+      Public RdoSession As Redemption.RDOSession
+      Public RDOMail As Redemption.RDOMail
+      Public index As Integer
+      Public CompleteInOrder As Boolean
+      Public NextIndexToComplete As Integer
+      Public Property BatesNumber As String
+      Public AttchmentBates As String
+      Public PDFEvents As Boolean
+      Public ErrorText As String
+      Public WordApp As Microsoft.Office.Interop.Word.Application
+      Public ListOfAttachments As ArrayList
+      Public ListOfOriginalAttachments As ArrayList
+      Public ListOfFailedAttachments As ArrayList
+      Public ListOfOriginalFailedAttachments As ArrayList
+    End Structure
 
 #End Region
 

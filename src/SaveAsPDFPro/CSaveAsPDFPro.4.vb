@@ -24,8 +24,6 @@ Namespace SaveAsPDFPro
 Partial Public Class CSaveAsPDFPro
     Implements IModuleAPI
 
-    Private Property CProcessPDFPro0 As CProcessPDF
-
     Private Function YSMenuAction(ByRef menuId As Integer, ByRef CancelDefault As Boolean) As Integer Implements IModuleAPI.YSMenuAction
     End Function
 
@@ -79,13 +77,13 @@ Partial Public Class CSaveAsPDFPro
 
                 If Not myRDOMail Is Nothing Then
                     Dim myFolder As New COutlookFolder
-                    myFolder.EntryId = myRDOMail.EntryID
-                    myFolder.StoreId = myRDOMail.StoreID
+                    myFolder.EntryId = folderEntryId
+                    myFolder.StoreId = folderStoreId
 
 
                     Dim myResult As Boolean = SaveOneItem(myRDOMail, rules, olApp, _ErrorText, myFolder)
                     ' The rules are saved only when SaveOneItem reports no error text.
-                    If myResult Then rulesAreDirty = True
+                    If myResult Then rulesAreDirty = True Else rdoMsg = _ErrorText
 
                     myFolder = Nothing
                 End If
@@ -310,7 +308,7 @@ Err_:
                         Dim exceptionSuppressWarningsWanted As Boolean = GetSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressWarningsWanted", "False")
                         Dim exceptionSuppressSuccessWanted As Boolean = GetSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressSuccessWanted", "False")
                         Dim lsfp As String = GetSetting(YSUtil_GetAppTitle(), m_section, "LastSavedFilePath", "")
-                        If _WorkStut.ErrorText = String.Empty Then
+                        If _ErrorText = String.Empty Then
                             If Not exceptionSuppressSuccessWanted Then
                                 Dim LocalCheckState As CheckState = CheckState.Unchecked
                                 ' Checking the box saves a setting that suppresses this notice

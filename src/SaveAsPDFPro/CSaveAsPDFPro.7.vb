@@ -411,6 +411,7 @@ ProcError:
                                             End If
 
                                         Else
+                                            bates = MyRule.PDFFileOptionsBates
                                             _WorkStut.BatesNumber = MyRule.PDFFileOptionsBates
                                             bates += 1
                                         End If

@@ -74,7 +74,7 @@ Partial Public Class CSaveAsPDFPro
             Return m_friendlyName
         End Get
     End Property
-    Private ReadOnly Property UserIModuleAPI() As String Implements IModuleAPI.User
+    Private ReadOnly Property User() As String Implements IModuleAPI.User
         Get
             Return CYSUtil.YSUtil_GetUserNameFromVolumeLicenses()
         End Get

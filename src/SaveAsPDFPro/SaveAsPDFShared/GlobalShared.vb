@@ -70,6 +70,28 @@ Public Module GlobalShared
     Public wordAppOptionsCheckGrammarWithSpelling As Boolean
   End Structure
 
+  ''' <summary>
+  ''' Reads the user's current Word options into WordOptions.
+  ''' </summary>
+  Public Class WordSettting
+    Public WordOptions As WordStartup
+
+    Public Sub GetUserWordSettings()
+      Dim wordApp As New Word.Application
+      Try
+        WordOptions.wordAppAutomationSecurity = wordApp.AutomationSecurity
+        WordOptions.wordAppDisplayAlerts = wordApp.DisplayAlerts
+        WordOptions.wordAppOptionsCreateBackup = wordApp.Options.CreateBackup
+        WordOptions.wordAppOptionsSaveInterval = wordApp.Options.SaveInterval
+        WordOptions.wordAppOptionsCheckSpellingAsYouType = wordApp.Options.CheckSpellingAsYouType
+        WordOptions.wordAppOptionsCheckGrammarAsYouType = wordApp.Options.CheckGrammarAsYouType
+        WordOptions.wordAppOptionsCheckGrammarWithSpelling = wordApp.Options.CheckGrammarWithSpelling
+      Finally
+        wordApp.Quit()
+      End Try
+    End Sub
+  End Class
+
   Public m_WordSetting As New WordStartup
 
   Public m_GetUniqueFileNameSeparator As String = "-"
