@@ -6,12 +6,12 @@ Imports C1.Win.C1Input
 Imports HookLibrary
 Imports System.ComponentModel
 Imports Redemption
-Imports SperryShared.CYSUtil
+Imports ElnetoShared.CYSUtil
 Imports SaveAsPDFPro.SaveAsPDFShared
 
 Namespace SaveAsPDFPro
 Partial Public Class CSaveAsPDFPro
-    Implements SperryInterfaceEngine.IModuleAPI
+    Implements ElnetoInterfaceEngine.IModuleAPI
 
 #Region "USERDATA"
     '### Section for storing strings for language translations ###
@@ -65,7 +65,7 @@ L0:
 #Region "Interface_IModuleAPI"
 
 #Region "Interface_IModuleAPI_YSExplorer"
-    Private Function YSExplorerOpen(ByVal explorer As Outlook.Explorer) As Integer Implements SperryInterfaceEngine.IModuleAPI.YSExplorerOpen
+    Private Function YSExplorerOpen(ByVal explorer As Outlook.Explorer) As Integer Implements ElnetoInterfaceEngine.IModuleAPI.YSExplorerOpen
         On Error GoTo L0
         Dim olNs As Outlook.NameSpace = m_engine.olApp.GetNamespace("MAPI")
         ' The RDO session takes the MAPI object from Outlook's namespace, so it shares Outlook's
@@ -108,7 +108,7 @@ L0:
                     ' Only folders that can be resolved are subscribed to for item events. A
                     ' folder that fails is logged and skipped.
                     If CreateFolderTest(monitoredFolder) Then
-                        m_engine.YSSubscribeToItemEvent(Me, SperryInterfaceEngine.EventSelectors.EventSelectorType.Folder, monitoredFolder.EntryId, monitoredFolder.StoreId)
+                        m_engine.YSSubscribeToItemEvent(Me, ElnetoInterfaceEngine.EventSelectors.EventSelectorType.Folder, monitoredFolder.EntryId, monitoredFolder.StoreId)
                         WriteToLog("YSExplorerOpen", "Mapping folder " & monitoredFolder.FullPathName)
                     End If
                     monitoredFolder = Nothing
@@ -182,16 +182,16 @@ L0:
         YSUtil_MsgBox(Message, Nothing, "SaveAsPDFPro.YSExplorerOpen")
     End Function
 
-    Private Function YSExplorerClose(ByVal explorer As Outlook.Explorer) As Integer Implements SperryInterfaceEngine.IModuleAPI.YSExplorerClose
+    Private Function YSExplorerClose(ByVal explorer As Outlook.Explorer) As Integer Implements ElnetoInterfaceEngine.IModuleAPI.YSExplorerClose
 
     End Function
 
-    Private Function YSExplorerActivate(ByVal explorer As Outlook.Explorer) As Integer Implements SperryInterfaceEngine.IModuleAPI.YSExplorerActivate
+    Private Function YSExplorerActivate(ByVal explorer As Outlook.Explorer) As Integer Implements ElnetoInterfaceEngine.IModuleAPI.YSExplorerActivate
 
 
     End Function
 
-    Private Function YSExplorerDeactivate(ByVal explorer As Outlook.Explorer) As Integer Implements SperryInterfaceEngine.IModuleAPI.YSExplorerDeactivate
+    Private Function YSExplorerDeactivate(ByVal explorer As Outlook.Explorer) As Integer Implements ElnetoInterfaceEngine.IModuleAPI.YSExplorerDeactivate
 
 
     End Function
@@ -199,7 +199,7 @@ L0:
 #End Region
 
 #Region "Interface_IModuleAPI_YSInspector"
-    Private Function YSInspectorOpen(ByVal inspector As Outlook.Inspector) As Integer Implements SperryInterfaceEngine.IModuleAPI.YSInspectorOpen
+    Private Function YSInspectorOpen(ByVal inspector As Outlook.Inspector) As Integer Implements ElnetoInterfaceEngine.IModuleAPI.YSInspectorOpen
 
         On Error GoTo L0
         Dim objItem As Object
@@ -226,15 +226,15 @@ L0:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, Nothing, "SaveAsPDFPro.YSInspectorOpen")
     End Function
 
-    Private Function YSInspectorClose(ByVal inspector As Outlook.Inspector) As Integer Implements SperryInterfaceEngine.IModuleAPI.YSInspectorClose
+    Private Function YSInspectorClose(ByVal inspector As Outlook.Inspector) As Integer Implements ElnetoInterfaceEngine.IModuleAPI.YSInspectorClose
 
     End Function
 
-    Private Function YSInspectorActivate(ByVal inspector As Outlook.Inspector) As Integer Implements SperryInterfaceEngine.IModuleAPI.YSInspectorActivate
+    Private Function YSInspectorActivate(ByVal inspector As Outlook.Inspector) As Integer Implements ElnetoInterfaceEngine.IModuleAPI.YSInspectorActivate
 
     End Function
 
-    Private Function IModuleAPI_YSInspectorDeactivate(ByVal inspector As Outlook.Inspector) As Integer Implements SperryInterfaceEngine.IModuleAPI.YSInspectorDeactivate
+    Private Function IModuleAPI_YSInspectorDeactivate(ByVal inspector As Outlook.Inspector) As Integer Implements ElnetoInterfaceEngine.IModuleAPI.YSInspectorDeactivate
 
     End Function
 
@@ -242,7 +242,7 @@ L0:
 
 #Region "Interface_IModuleAPI_Misc"
 
-    Private Function YSButtonAction(ByRef buttonId As Integer, ByRef CancelDefault As Boolean) As Integer Implements SperryInterfaceEngine.IModuleAPI.YSButtonAction
+    Private Function YSButtonAction(ByRef buttonId As Integer, ByRef CancelDefault As Boolean) As Integer Implements ElnetoInterfaceEngine.IModuleAPI.YSButtonAction
         Dim strSavedFileName As String = String.Empty
         On Error GoTo L0
         m_engine.YSSendMessageToModule("EngineQueue", "SaveAsPDFPro; Status:Busy")
@@ -449,7 +449,7 @@ L0:
                         ' L0.
                         iPreviousAttachmentNumber = Rule.PDFFileOptionsBates
                         If Rule.PDFFileOptionsIncrementBatesAttachments Then
-                            Dim RealAtt As New SperryShared.CRealAttachments
+                            Dim RealAtt As New ElnetoShared.CRealAttachments
                             .BatesNumber = Rule.PDFFileOptionsBates
                             iPreviousAttachmentNumber = iPreviousAttachmentNumber + 1
                             ' The width of the stored Bates string sets the zero padding. For
@@ -561,7 +561,7 @@ L0:
         If GlobalShared._TotalPDFErrorCount = 0 Then
             If bExceptionSuppressSuccessWanted = False Then
                 Dim monetaryPlace As CheckState = CheckState.Unchecked
-                InfoBox.InformationBox.Show("Successfully saved " & GlobalShared._TotalPDFCount & " emails with " & GlobalShared._TotalPDFErrorCount & " errors", monetaryPlace, m_friendlyName, New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\SperrySoftware.ico"), InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                InfoBox.InformationBox.Show("Successfully saved " & GlobalShared._TotalPDFCount & " emails with " & GlobalShared._TotalPDFErrorCount & " errors", monetaryPlace, m_friendlyName, New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico"), InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
                 ' A checked box stops this summary from showing on later runs.
                 If monetaryPlace = CheckState.Checked Then
                     SaveSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressSuccessWanted", "True")
@@ -571,7 +571,7 @@ L0:
         Else
             If bExceptionSuppressWarningsWanted = False Then
                 Dim monetaryPlace As CheckState = CheckState.Indeterminate
-                InfoBox.InformationBox.Show("Failed to save email count " & GlobalShared._TotalPDFErrorCount & " of " & GlobalShared._TotalPDFCount & " emails", monetaryPlace, m_friendlyName, New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\SperrySoftware.ico"), InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                InfoBox.InformationBox.Show("Failed to save email count " & GlobalShared._TotalPDFErrorCount & " of " & GlobalShared._TotalPDFCount & " emails", monetaryPlace, m_friendlyName, New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico"), InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
                 If monetaryPlace = CheckState.Checked Then
                     SaveSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressWarningsWanted", "True")
                     bExceptionSuppressWarningsWanted = True
