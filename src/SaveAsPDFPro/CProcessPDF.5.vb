@@ -671,7 +671,7 @@ PROC_ERR:
         ' Set first so the error path returns False.
         SaveXLSAsPDF = False
 
-        myExcelApp = New Excel.Application
+        myExcelApp = CreateObject("Excel.Application")
         ' With Excel hidden and not interactive, any dialog or link prompt would wait for input
         ' nobody can give, so all of them are switched off.
         myExcelApp.DisplayAlerts = False

@@ -7,7 +7,7 @@ Namespace Microsoft.Office.Interop.Excel
 ''' Dispatched through IDispatch, so each member is called by its DispId, not by its position in
 ''' this list. Each DispId must match the spreadsheet's own, or the call reaches a different member.
 ''' </summary>
-<System.Runtime.InteropServices.ComImport(), System.Runtime.InteropServices.InterfaceType(System.Runtime.InteropServices.ComInterfaceType.InterfaceIsIDispatch), System.Runtime.InteropServices.Guid("00020846-0000-0000-C000-000000000046"), System.Runtime.InteropServices.TypeIdentifier()>
+<System.Runtime.InteropServices.ComImport(), System.Runtime.InteropServices.InterfaceType(System.Runtime.InteropServices.ComInterfaceType.InterfaceIsIDispatch), System.Runtime.InteropServices.Guid("00020846-0000-0000-C000-000000000046")>
 Public Interface Range
     Inherits System.Collections.IEnumerable
 

@@ -5,7 +5,7 @@ Imports VB = Microsoft.VisualBasic
 
 Namespace Microsoft.Office.Interop.Excel
 
-<System.Runtime.InteropServices.ComImport(), System.Runtime.InteropServices.Guid("000208D7-0000-0000-C000-000000000046"), System.Runtime.InteropServices.TypeIdentifier()>
+<System.Runtime.InteropServices.ComImport(), System.Runtime.InteropServices.Guid("000208D7-0000-0000-C000-000000000046")>
 Public Interface Sheets
     Inherits System.Collections.IEnumerable
     ''' <summary>

@@ -9,7 +9,7 @@ Namespace Microsoft.Office.Interop.Excel
 ''' DefaultMember sends default-property access to _Default, which is DispId 0, the COM default
 ''' value.
 ''' </summary>
-<System.Runtime.InteropServices.ComImport(), System.Reflection.DefaultMember("_Default"), System.Runtime.InteropServices.Guid("000208D5-0000-0000-C000-000000000046"), System.Runtime.InteropServices.TypeIdentifier()>
+<System.Runtime.InteropServices.ComImport(), System.Reflection.DefaultMember("_Default"), System.Runtime.InteropServices.Guid("000208D5-0000-0000-C000-000000000046")>
 Public Interface _Application
     <System.Runtime.InteropServices.DispId(572)> ReadOnly Property Workbooks() As <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.Interface)> Workbooks
     <System.Runtime.InteropServices.DispId(992)> Property AskToUpdateLinks() As Boolean
