@@ -206,7 +206,7 @@ Partial Public Class CProcessPDF
             pptPres.Saved = MsoTriState.msoTrue
             pptPres.Close()
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(pptPres)
+            ElnetoShared.CYSUtil.YSUtil_DestroyComObject(pptPres)
             pptPres = Nothing
 
 
