@@ -915,7 +915,7 @@ exception:
         ' "\Mailbox".
         If newString.StartsWith("\\") Then
           Dim newSlash As Integer
-          newSlash = newString.IndexOf(System.IO.Path.DirectorySeparatorChar, 3)
+          newSlash = newString.IndexOf("\"c, 3)
           newString = newString.Substring(0, newSlash)
         End If
 
@@ -936,7 +936,7 @@ exception:
 
         If newString.StartsWith("\\") Then
           Dim newSlash As Integer
-          newSlash = newString.IndexOf(System.IO.Path.DirectorySeparatorChar, 3)
+          newSlash = newString.IndexOf("\"c, 3)
           ' Here the store name is dropped instead: "\\Mailbox\Inbox\Clients" gives
           ' "\Inbox\Clients". MakeValidPath then turns "/" and other bad characters in folder
           ' names into "-", so the Outlook hierarchy maps onto subfolders.
