@@ -245,6 +245,7 @@ ProcError:
                             ' sorts oldest first, so the newest email is handled at i = 1 and the
                             ' oldest at i = RecordCount.
                             Records.MoveLast()
+                            _NextIndexToComplete = Records.RecordCount
 
                             For i = 1 To Records.RecordCount   '<--- An email found in the given folder
                                 WriteToLog("m_TimedRuleTimer_TimerTick", "Checking " & MyRule.Tag)
@@ -355,7 +356,7 @@ ProcError:
                                     _WorkStut.Engine = m_engine
                                     _WorkStut.RdoSession = GlobalShared.m_rdoSession
                                     _WorkStut.RDOMail = RDOMail
-                                    _WorkStut.index = i
+                                    _WorkStut.index = Records.RecordCount - i + 1
 
                                     Dim keyWords As String = MyRule.PDFFileOptionsRenameKeywords & MyRule.PDFFileOptionsAttachmentsRenameKeywords
                                     Dim found As Boolean = False
