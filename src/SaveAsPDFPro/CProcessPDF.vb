@@ -37,6 +37,7 @@ Namespace SaveAsPDFPro
     End Sub
 
     Public ProcessInfo As New PassProccesStut
+    Private Shared ReadOnly LastSavedFilePathLock As New Object
 
     ''' <summary>
     ''' ProcessInfo.RDOMail must be set; without it ErrorText is filled and False is returned. The
@@ -50,7 +51,10 @@ Namespace SaveAsPDFPro
       If ProcessInfo.RDOMail IsNot Nothing Then
         thisWasSuccessful = SaveToPDF(ProcessInfo.RdoSession, ProcessInfo.RDOMail)
 
-        SaveSetting(YSUtil_GetAppTitle, "SaveAsPDFPro", "LastSavedFilePath", ProcessInfo.SavedFileName)
+        ' Mono's settings store fails when two workers save at the same moment.
+        SyncLock LastSavedFilePathLock
+          SaveSetting(YSUtil_GetAppTitle, "SaveAsPDFPro", "LastSavedFilePath", ProcessInfo.SavedFileName)
+        End SyncLock
 
       Else
         ProcessInfo.ErrorText = "Email is Nothing"
