@@ -316,6 +316,9 @@ Public Class ModuleJobTests
         Assert.Equal("Re_ Invoice 7_2026 - notes.pdf", Name(msg, "<subject>", "notes.txt"))
         Assert.Equal("notes 0042.pdf", Name(msg, "<subject>", "notes.txt", "<attachment name no ext> <bates number>"))
         Assert.Equal("notes.txt", Name(msg, "<subject>", "notes.txt", "<attachment name>", native:=True))
+        Dim unclosed = Threading.Tasks.Task.Run(Function() Name(msg, "<subject> <received date;yyyy"))
+        Assert.True(unclosed.Wait(5000), "a date token without its "">"" never ends")
+        Assert.Equal("Re_ Invoice 7_2026 _received date;yyyy.pdf", unclosed.Result)
     End Sub
 
     <Fact>

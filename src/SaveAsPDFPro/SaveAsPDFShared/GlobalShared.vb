@@ -468,13 +468,14 @@ exception:
       lastLineNumber = 6
       Dim newStringCountDate As Boolean = False
       ' Each pass replaces only the first "<received date...>" token and repeats until none is
-      ' left, so several date tokens can each carry their own format. A pass must remove a token,
-      ' so every token needs its closing ">".
+      ' left, so several date tokens can each carry their own format. A token without its closing
+      ' ">" is left as typed and ends the loop, since there is nothing to replace.
       While newStringCountDate = False
         If RenameKeywords.IndexOf("<received date", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
           Dim startingLetterCountDate As Integer = RenameKeywords.IndexOf("<received date", StringComparison.InvariantCultureIgnoreCase)
           Dim tempStringCountDate As String = RenameKeywords.Substring(startingLetterCountDate, RenameKeywords.Length - startingLetterCountDate)
           tempStringCountDate = tempStringCountDate.Substring(0, tempStringCountDate.IndexOf(">") + 1)
+          If tempStringCountDate = "" Then Exit While
           newDateStr = GetDateTimeFormat(tempStringCountDate)
 
           replacementDate = myRDOEmail.ReceivedTime
@@ -506,6 +507,7 @@ exception:
           Dim startingLetterCountDate As Integer = RenameKeywords.IndexOf("<client submit date", StringComparison.InvariantCultureIgnoreCase)
           Dim tempStringCountDate As String = RenameKeywords.Substring(startingLetterCountDate, RenameKeywords.Length - startingLetterCountDate)
           tempStringCountDate = tempStringCountDate.Substring(0, tempStringCountDate.IndexOf(">") + 1)
+          If tempStringCountDate = "" Then Exit While
           newDateStr = GetDateTimeFormat(tempStringCountDate)
 
           replacementDate = myRDOEmail.SentOn
@@ -535,6 +537,7 @@ exception:
           Dim startingLetterCountDate As Integer = RenameKeywords.IndexOf("<today date", StringComparison.InvariantCultureIgnoreCase)
           Dim tempStringCountDate As String = RenameKeywords.Substring(startingLetterCountDate, RenameKeywords.Length - startingLetterCountDate)
           tempStringCountDate = tempStringCountDate.Substring(0, tempStringCountDate.IndexOf(">") + 1)
+          If tempStringCountDate = "" Then Exit While
           newDateStr = GetDateTimeFormat(tempStringCountDate)
 
           replacementDate = Date.Now
@@ -834,6 +837,7 @@ exception:
           Dim startingLetterCountDate As Integer = RenameKeywords.IndexOf("<received date", StringComparison.InvariantCultureIgnoreCase)
           Dim tempStringCountDate As String = RenameKeywords.Substring(startingLetterCountDate, RenameKeywords.Length - startingLetterCountDate)
           tempStringCountDate = tempStringCountDate.Substring(0, tempStringCountDate.IndexOf(">") + 1)
+          If tempStringCountDate = "" Then Exit While
           newDateStr = GetDateTimeFormat(tempStringCountDate)
 
           replacementDate = myRDOEmail.ReceivedTime
@@ -861,6 +865,7 @@ exception:
           Dim startingLetterCountDate As Integer = RenameKeywords.IndexOf("<client submit date", StringComparison.InvariantCultureIgnoreCase)
           Dim tempStringCountDate As String = RenameKeywords.Substring(startingLetterCountDate, RenameKeywords.Length - startingLetterCountDate)
           tempStringCountDate = tempStringCountDate.Substring(0, tempStringCountDate.IndexOf(">") + 1)
+          If tempStringCountDate = "" Then Exit While
           newDateStr = GetDateTimeFormat(tempStringCountDate)
 
           replacementDate = myRDOEmail.SentOn
@@ -889,6 +894,7 @@ exception:
           Dim startingLetterCountDate As Integer = RenameKeywords.IndexOf("<today date", StringComparison.InvariantCultureIgnoreCase)
           Dim tempStringCountDate As String = RenameKeywords.Substring(startingLetterCountDate, RenameKeywords.Length - startingLetterCountDate)
           tempStringCountDate = tempStringCountDate.Substring(0, tempStringCountDate.IndexOf(">") + 1)
+          If tempStringCountDate = "" Then Exit While
           newDateStr = GetDateTimeFormat(tempStringCountDate)
 
           replacementDate = Date.Now
