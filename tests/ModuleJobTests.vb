@@ -322,6 +322,34 @@ Public Class ModuleJobTests
     End Sub
 
     <Fact>
+    Public Sub CancelledPromptForTextKeepsTheRuleTextAndAsksAgainForTheNextMail()
+        Mail("Inbox", "a.eml", "Invoice 1001")
+        Dim msg As Redemption.RDOMail = Host(open:=False).Item("Inbox", "a.eml")
+        Dim r = Rule("Prompt")
+        r.PDFFileOptionsFolderKeywords = "<prompt for text>"
+        r.PDFFileOptionsFolderPromptForText = "Case 7"
+        Dim paths As New List(Of String), asked = 0
+        Dim t As New Threading.Thread(Sub()
+                                          Dim cancel As New Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+                                          AddHandler cancel.Tick, Sub()
+                                                                      For Each f In Windows.Forms.Application.OpenForms.OfType(Of frmPromptForText)().ToList()
+                                                                          asked += 1
+                                                                          f.DialogResult = Windows.Forms.DialogResult.Cancel
+                                                                      Next
+                                                                  End Sub
+                                          GlobalShared.m_FolderPromptForText = True
+                                          paths.Add(GlobalShared.FoldersFromData(msg, r, False))
+                                          paths.Add(GlobalShared.FoldersFromData(msg, r, False))
+                                          cancel.Dispose()
+                                      End Sub) With {.IsBackground = True}
+        t.SetApartmentState(Threading.ApartmentState.STA)
+        t.Start()
+        Assert.True(t.Join(10000), "the next mail waits for the cancelled dialog")
+        Assert.Equal(2, asked)
+        Assert.Equal({Out & "/Case 7/", Out & "/Case 7/"}, paths)
+    End Sub
+
+    <Fact>
     Public Sub ShutdownEndsAndLogsThatTheModuleStops()
         Dim h = Host()
         Assert.Equal(0, h.Module.YSShutdown())

@@ -994,7 +994,8 @@ exception:
         End While
 
         ' m_FolderPromptForText means "ask now". After OK, the answer is saved on the rule and the
-        ' flag is cleared, so later items reuse the same text without asking again.
+        ' flag is cleared, so later items reuse the same text without asking again. After Cancel,
+        ' this item takes the rule's saved text and the next item asks again.
         If m_FolderPromptForText Then
           m_DialogPromptForText = New frmPromptForText
           If Not m_FrmProgress Is Nothing Then
@@ -1010,6 +1011,9 @@ exception:
             WriteToLog("FoldersFromData", "Prompt For Text: " & newString)
             RenameKeywords = Replace(RenameKeywords, "<prompt for text>", newString, 1, , vbTextCompare)
             m_FolderPromptForText = False
+            m_DialogPromptForText = Nothing
+          Else
+            RenameKeywords = Replace(RenameKeywords, "<prompt for text>", Rule.PDFFileOptionsFolderPromptForText, 1, , vbTextCompare)
             m_DialogPromptForText = Nothing
           End If
 
