@@ -1465,6 +1465,7 @@ L1000:
                             'In the instance of PDF files, if the PDF cannot be opened (corrupted) or the PDF contains an image, we will convert the PDF to a Tiff and then
                             'when the tiff is converted back to a PDF, the error or image will not be in the final pdf.
                             Dim tiffFullPath As String = ""
+                            Dim tiffFailed As Boolean = False
                             ' Read from the registry under the app title, section SaveAsPDFPro.
                             ' Any value other than "BuiltIn", including the default "Basic", uses
                             ' the external print helper.
@@ -1478,10 +1479,12 @@ L1000:
                                 On Error Resume Next
                                 Err.Clear()
                                 myPDFAttachment.SaveAsMultiPageTiff("-", tiffFullPath, 300)
+                                ' Kept before On Error GoTo, which clears Err.
+                                tiffFailed = (Err.Number <> 0)
                                 On Error GoTo L0
                             End If
 
-                            If imageConversionOption <> "BuiltIn" Or Err.Number <> 0 Then
+                            If imageConversionOption <> "BuiltIn" Or tiffFailed Then
 
 
                                 myContent = Nothing
