@@ -491,6 +491,8 @@ L380:
 L390:
         errorLine = 390
         myPDFWithEmail.Save()
+        myPDFWithEmail.Close()
+        myPDFWithEmail.Dispose()
 
 L420:
         errorLine = 420
@@ -2333,6 +2335,7 @@ L0:
 
 L0:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "SaveAsPDFPro.SaveZIPAsPDF")
+        If zipFile IsNot Nothing Then zipFile.Close()
         Return functionReturnValue
     End Function
 
