@@ -331,12 +331,13 @@ PROC_ERR:
         Dim rulesNodeList As XmlNodeList = xmlDoc.GetElementsByTagName("SaveAsPDFRules")
         Dim rulesNode As XmlNode = rulesNodeList.Item(0)
         Dim countRuleNode As Integer
-        ' Every child of the root becomes a rule here. Unlike ReadSettingsFromXML, there is no
-        ' check that the element is named "Rule".
+        ' As in ReadSettingsFromXML, only Rule elements become rules; FileVersion and any other
+        ' root children are skipped.
         For countRuleNode = 0 To rulesNode.ChildNodes.Count - 1
             Dim childNode As XmlNode
             Dim thisRule As CRule = New CRule()
             childNode = rulesNode.ChildNodes.Item(countRuleNode)
+            If childNode.Name <> "Rule" Then Continue For
             Dim ruleNodeList As XmlNodeList = childNode.ChildNodes
             Dim iCount As Integer
             For iCount = 0 To ruleNodeList.Count - 1
