@@ -264,9 +264,11 @@ Public Class ModuleJobTests
         Assert.Equal(old, File.ReadAllText(rulesFile & ".old"))
         Assert.Contains("<FileVersion>7.1</FileVersion>", File.ReadAllText(rulesFile))
         Assert.Equal(conv.Item(0).AsXML(), LoadRules().Item(0).AsXML())
-        File.WriteAllText(rulesFile, "<?xml version=""1.0""?><SaveAsPDFRules><FileVersion>7.0</FileVersion><Rule><Tag>Seven</Tag></Rule></SaveAsPDFRules>")
+        File.WriteAllText(rulesFile, "<?xml version=""1.0""?><SaveAsPDFRules><FileVersion>7.0</FileVersion><Rule><Tag>Seven</Tag>" &
+                          "<PDFFileOptionsRenameDateTimeFormat>yyyy</PDFFileOptionsRenameDateTimeFormat><PDFFileOptionsRenameKeywords>&lt;Subject&gt; &lt;Received Date</PDFFileOptionsRenameKeywords></Rule></SaveAsPDFRules>")
         Dim seven = LoadRules()
         Assert.Equal({"Seven"}, Enumerable.Range(0, seven.Count).Select(Function(i) seven.Item(i).Tag))
+        Assert.Equal("<Subject> <Received Date;yyyy", seven.Item(0).PDFFileOptionsRenameKeywords)
     End Sub
 
     Shared Function IsMatch(mail As Redemption.RDOMail, Optional subject As String = Nothing, Optional body As String = Nothing, Optional [to] As String = Nothing,

@@ -568,9 +568,9 @@ PROC_ERR:
                     Dim beginDateKeyword As Integer = newRenameKeywords.IndexOf("<received date", StringComparison.InvariantCultureIgnoreCase)
                     Dim receivedDateKeyword As String = newRenameKeywords.Substring(beginDateKeyword)
                     ' The text up to, but not including, the first ">" is the keyword. A
-                    ' "<received date" with no later ">" makes IndexOf return -1, and Substring
-                    ' then raises into PROC_ERR.
-                    receivedDateKeyword = receivedDateKeyword.Substring(0, receivedDateKeyword.IndexOf(">"))
+                    ' "<received date" with no later ">" keeps the rest of the text as the
+                    ' keyword, so the format is still folded in.
+                    If receivedDateKeyword.IndexOf(">") >= 0 Then receivedDateKeyword = receivedDateKeyword.Substring(0, receivedDateKeyword.IndexOf(">"))
                     Dim replacementKeyword As String = receivedDateKeyword & ";" & renameDateTimeFormat
                     ' Count -1 and CompareMethod.Text replace every occurrence regardless of case.
                     ' With an empty format, the result is "<Received Date;>".
