@@ -250,6 +250,11 @@ Public Class ModuleJobTests
         Assert.Equal(2, loaded.Count)
         Assert.Equal(written.Item(0).AsXML(), loaded.Item(0).AsXML())
         Assert.Equal(written.Item(1).AsXML(), loaded.Item(1).AsXML())
+        Dim copy As New CRule With {.DateLastUsed = a.DateLastUsed}
+        Assert.True(a.CopyRuleTo(copy))
+        copy.DateCreated = a.DateCreated
+        copy.DateModified = a.DateModified
+        Assert.Equal(a.AsXML(), copy.AsXML())
 
         Dim rulesFile = CRules.FetchRulesLocation()
         Dim old = "<?xml version=""1.0""?><SaveAsPDFRules><Rule><RuleId>5</RuleId><Enabled>True</Enabled><Tag>Old</Tag>" &

@@ -1445,6 +1445,9 @@ ErrorHandler:
         givenRule.ConditionSubjectValue = m_conditionSubjectValue
         givenRule.ConditionBodyValue = m_conditionBodyValue
         givenRule.ConditionSenderValue = m_conditionSenderValue
+        givenRule.EnabledTimedRuleWanted = m_EnabledTimedRuleWanted
+        givenRule.ConditionSeriesInfo = m_ConditionSeriesInfo
+        givenRule.TimedRuleNextOccurrence = m_TimedRuleNextOccurrence
 
         ' Each monitored folder is rebuilt as a new COutlookFolder, so the two rules never share
         ' folder objects and editing one rule's folder does not touch the other.
@@ -1536,12 +1539,31 @@ ErrorHandler:
         givenRule.ActionsPostProcessEmail = m_actionsPostProcessEmail
         givenRule.ActionsPrintWanted = m_actionsPrintWanted
         givenRule.ActionsAutoPrintProRule = m_actionsAutoPrintProRule
+        givenRule.ActionsWatermarkFooterWanted = m_actionsWatermarkFooterWanted
+        givenRule.ActionsWatermarkFooterLeft = m_actionsWatermarkFooterLeft
+        givenRule.ActionsWatermarkFooterCenter = m_actionsWatermarkFooterCenter
+        givenRule.ActionsWatermarkFooterRight = m_actionsWatermarkFooterRight
+        givenRule.ActionsWatermarkFooterFont = m_actionsWatermarkFooterFont
+        givenRule.ActionsWatermarkFooterFontSize = m_actionsWatermarkFooterFontSize
+        givenRule.ActionsWatermarkFooterCustomText1 = m_actionsWatermarkFooterCustomText1
+        givenRule.ActionsWatermarkFooterCustomText2 = m_actionsWatermarkFooterCustomText2
+        givenRule.ActionsWatermarkFooterFontBold = m_actionsWatermarkFooterFontBold
+        givenRule.ActionsWatermarkFooterFontItalic = m_actionsWatermarkFooterFontItalic
 
         givenRule.ExceptionsMoveWanted = m_exceptionsMoveWanted
         givenRule.ExceptionsMoveToFolderName = m_exceptionsMoveToFolderName
         givenRule.ExceptionsMoveToFolderEntryId = m_exceptionsMoveToFolderEntryId
         givenRule.ExceptionsMoveToFolderStoreId = m_exceptionsMoveToFolderStoreId
         givenRule.ExceptionsIncludeFailedAttachmentsWanted = m_exceptionsIncludeFailedAttachmentsWanted
+
+        givenRule.CustomActionsWanted = m_CustomActionsWanted
+        givenRule.CustomActionsDebuggingWanted = m_CustomActionsDebuggingWanted
+        givenRule.CustomActionsURL = m_CustomActionsURL
+        givenRule.CustomActionsInsertClaimURL = m_CustomActionsInsertClaimURL
+        givenRule.CustomActionsSystemID = m_CustomActionsSystemID
+        givenRule.CustomActionsUserID = m_CustomActionsUserID
+        givenRule.CustomActionsPassword = m_CustomActionsPassword
+        givenRule.CustomActionsErrorEmailAddress = m_CustomActionsErrorEmailAddress
 
         ' Return here skips the error handler below, so True is returned only when every
         ' assignment above succeeded.
