@@ -323,6 +323,7 @@ Public Class ModuleJobTests
                      Name(msg, "<received date;yyyy-MM-dd> <sender name> <sender address> <to name> <to address> <subject> <conversation topic>"))
         Assert.Equal("2026 01 " & Now.ToString("yyyy-MM-dd") & ".pdf", Name(msg, "<Received Date;yyyy> <client submit date;MM> <today date;yyyy-MM-dd>"))
         Assert.Equal("Re_ Invoi Bob Baker.pdf", Name(msg, "<subject> <to name>", truncate:=10))
+        Assert.Equal("Alice Archer alice@example.com.pdf", Name(msg, "<sent on behalf of name> <sent on behalf of address>"))
         Assert.Equal("Re_ Invoice 7_2026 - notes.pdf", Name(msg, "<subject>", "notes.txt"))
         Assert.Equal("notes 0042.pdf", Name(msg, "<subject>", "notes.txt", "<attachment name no ext> <bates number>"))
         Assert.Equal("notes.txt", Name(msg, "<subject>", "notes.txt", "<attachment name>", native:=True))

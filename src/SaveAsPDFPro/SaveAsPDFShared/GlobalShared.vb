@@ -658,7 +658,7 @@ exception:
         newString = ""
         If myRDOEmail.To <> "" Then
           RDOAddress = myRDOEmail.SentOnBehalfOf
-          newString = RDOAddress.Name
+          newString = RDOAddress.SMTPAddress
           RDOAddress = Nothing
         End If
 
