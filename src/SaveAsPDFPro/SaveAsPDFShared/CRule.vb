@@ -2012,13 +2012,13 @@ ErrorHandler:
 
         Exit Function
 
-' Shows the error and returns whatever result had been reached. An error raised before any
-' condition failed therefore returns True.
+' Shows the error and returns False, so an email whose conditions could not be read does not
+' match and the rule's actions do not run on it.
 ErrorHandler:
         myAMessage = "Error occurred.  Reason: " & Err.Description
         CYSUtil.YSUtil_MsgBox(myAMessage, 0, "SaveAsPDFPro.CRule.IsAMatch")
 
-        IsAMatch = myResults
+        IsAMatch = False
     End Function
 
     ''' <summary>
