@@ -170,7 +170,7 @@ Public Module GlobalShared
         WriteToLog("ExecuteProgram", "Executing  Directory not found " & commandLine)
       End If
     Else
-      WriteToLog("ExecuteProgram", "Executing " & Command())
+      WriteToLog("ExecuteProgram", "Executing " & filepath & " " & commandLine)
       ' Drops a "%1" placeholder from the program path, since the argument comes from commandLine
       ' instead.
       filepath = filepath.Replace("%1", "")
@@ -342,9 +342,10 @@ exception:
 
     XMLDecode = expression
 
-    XMLDecode = XMLDecode.Replace("&amp;", "&")
+    ' "&amp;" is replaced last, the reverse of XMLEncode, so "&amp;lt;" gives back "&lt;".
     XMLDecode = XMLDecode.Replace("&lt;", "<")
     XMLDecode = XMLDecode.Replace("&gt;", ">")
+    XMLDecode = XMLDecode.Replace("&amp;", "&")
 
   End Function
 
@@ -764,7 +765,7 @@ exception:
       newFileName = YSUtil_MakeValidFileName(RenameKeywords)
       ' 251 characters plus ".pdf" make 255, the usual limit for one file name. The Trim can make
       ' it shorter still, e.g. when character 251 is a space.
-      If newFileName.Length > 252 Then
+      If newFileName.Length > 251 Then
 
         WriteToLog("RenameIt", "Trim File Name " & newFileName.Length.ToString)
         newFileName = newFileName.Substring(0, 251).Trim
