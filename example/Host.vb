@@ -95,7 +95,8 @@ Namespace Example
                     Console.WriteLine("YSButtonAction: " & m.YSButtonAction(CInt(args(2)), False))
                 Case "inspect"
                     engine.SelectItems(args(2), args(3)) ' the user opens the selected item
-                    Console.WriteLine("YSInspectorOpen: " & m.YSInspectorOpen(New Outlook.Inspector(engine.Item(args(2), args(3)))))
+                    engine.App.ActiveInspector = New Outlook.Inspector(engine.Item(args(2), args(3)))
+                    Console.WriteLine("YSInspectorOpen: " & m.YSInspectorOpen(engine.App.ActiveInspector))
                     If engine.InspectorButtons.Count > 0 Then Console.WriteLine("YSButtonAction: " & m.YSButtonAction(engine.InspectorButtons(0), False))
                 Case "arrive"
                     File.Copy(args(3), Path.Combine(engine.Root, args(2).Replace("\"c, Path.DirectorySeparatorChar), Path.GetFileName(args(3))), True)

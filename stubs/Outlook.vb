@@ -28,6 +28,9 @@ Namespace Microsoft.Office.Interop.Outlook
             Return E
         End Function
 
+        ''' <summary>The inspector window in front, Nothing when none is open; the host sets it as it opens one.</summary>
+        Public Property ActiveInspector As Inspector
+
         Public ReadOnly Property Version As String = "16.0.0.0"
         Public ReadOnly Property LanguageSettings As New LanguageSettings
     End Class
@@ -127,6 +130,13 @@ Namespace Microsoft.Office.Interop.Outlook
             If c.StartsWith("IPM.POST") Then Return New PostItem(m)
             Return New MailItem(m)
         End Function
+
+        ''' <summary>The folder that holds the item, as the mail client's folder.</summary>
+        Public Shadows ReadOnly Property Parent As MAPIFolder
+            Get
+                Return If(MyBase.Parent Is Nothing, Nothing, New MAPIFolder(S, MyBase.Parent.R))
+            End Get
+        End Property
 
         Public ReadOnly Property Saved As Boolean
             Get

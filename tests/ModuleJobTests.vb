@@ -128,14 +128,29 @@ Public Class ModuleJobTests
     End Sub
 
     <Fact>
-    Public Sub InspectorOpenAddsAButtonForSentMailOnly()
+    Public Sub InspectorOpenAddsAButtonForSentMailOnlyThatSavesTheMailOpenInIt()
         Mail("Inbox", "sent.eml", "Sent one")
+        Mail("Inbox", "other.eml", "Selected one")
         Mail("Drafts", "draft.eml", "Not sent yet")
+        SaveRules(Rule("Save As PDF (toolbar button)"))
         Dim h = Host()
         Assert.Equal(0, h.Module.YSInspectorOpen(New Microsoft.Office.Interop.Outlook.Inspector(h.Item("Inbox", "sent.eml"))))
         Assert.Equal({2}, h.InspectorButtons)
         h.Module.YSInspectorOpen(New Microsoft.Office.Interop.Outlook.Inspector(h.Item("Drafts", "draft.eml")))
         Assert.Equal({2}, h.InspectorButtons)
+
+        h.SelectItems("Inbox", "other.eml")
+        h.App.ActiveInspector = New Microsoft.Office.Interop.Outlook.Inspector(h.Item("Inbox", "sent.eml"))
+        Assert.Equal(1, h.Module.YSButtonAction(2, False))
+        Assert.Equal({"Sent one.pdf"}, Saved())
+        ' With no inspector in front the click fails before the progress form is made; the next click still runs.
+        h.App.ActiveInspector = Nothing
+        h.Messages.Clear()
+        Assert.Equal(0, h.Module.YSButtonAction(2, False))
+        Assert.Equal({"EngineQueue: SaveAsPDFPro; Status:Busy", "EngineQueue: SaveAsPDFPro; Status:Ready"}, h.Messages)
+        h.App.ActiveInspector = New Microsoft.Office.Interop.Outlook.Inspector(h.Item("Inbox", "other.eml"))
+        Assert.Equal(1, h.Module.YSButtonAction(2, False))
+        Assert.Equal({"Selected one.pdf", "Sent one.pdf"}, Saved())
     End Sub
 
     <Fact>

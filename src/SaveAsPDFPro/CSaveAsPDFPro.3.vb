@@ -270,8 +270,16 @@ L0:
         Dim olApplication As Outlook.Application = m_engine.olApp
         Dim olExplorer As Outlook.Explorer = olApplication.ActiveExplorer
 
-        Dim objFolder As Outlook.MAPIFolder = olExplorer.CurrentFolder
-        Dim selectedItems As Outlook.Selection = olExplorer.Selection
+        Dim objFolder As Outlook.MAPIFolder
+        Dim selectedItems As Object
+        ' The inspector button saves the message open in the inspector, not the explorer's selection.
+        If buttonId = m_inspectorButton Then
+            selectedItems = New Collection From {olApplication.ActiveInspector.CurrentItem}
+            objFolder = selectedItems(1).Parent
+        Else
+            objFolder = olExplorer.CurrentFolder
+            selectedItems = olExplorer.Selection
+        End If
 
         WriteToLog("YSButtonAction", "Preparing to examine " & selectedItems.Count & " items in folder " & objFolder.FolderPath)
         Stage = 6
@@ -599,7 +607,7 @@ L0:
 
         YSUtil_MsgBox(Message, MsgBoxResult.Ok, "SaveAsPDFPro.ButtonAction")
 
-        _FrmProgress.Close()
+        _FrmProgress?.Close()
         _FrmProgress = Nothing
         GlobalShared.m_FrmProgress = Nothing
         _ProcessingMultiPDFBusy = False
