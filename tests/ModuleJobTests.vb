@@ -210,6 +210,39 @@ Public Class ModuleJobTests
         Directory.Delete(Out, True)
         File.WriteAllText(Out, "a file where the folder should be")
         Assert.Matches("Status:Error; \S+; Error .+\n.*Status:Ready$", arrive("3.eml", "Invoice 1002"))
+        ' A Bates number with letters stops the save in SaveOneItem itself: the engine hears an error, not Done.
+        File.Delete(Out)
+        r.ActionsWatermarkFooterWanted = True
+        r.ActionsWatermarkFooterLeft = "Bates Number"
+        r.PDFFileOptionsBates = "ABC0001"
+        SaveRules(r)
+        Assert.Matches("Status:Error; \S+; Error .+\n.*Status:Ready$", arrive("4.eml", "Invoice 1003"))
+        Assert.Empty(Saved())
+    End Sub
+
+    <Fact>
+    Public Sub MailArrivingWhileAnotherIsSavedIsTurnedAwayNotWaitedFor()
+        SaveRules(Rule("All", Host(open:=False), "Inbox"))
+        Mail("Inbox", "1.eml", "First")
+        Mail("Inbox", "2.eml", "Second")
+        Dim h = Host()
+        Dim f = h.Folder("Inbox")
+        Dim busy = GetType(CSaveAsPDFPro).GetField("_ProcessPDFBusy", BindingFlags.NonPublic Or BindingFlags.Instance)
+        ' The host hands over the second arrival while the first one pumps messages, on the same thread.
+        Dim t As New Windows.Forms.Timer With {.Interval = 10}
+        AddHandler t.Tick, Sub()
+                               If Not CBool(busy.GetValue(h.Module)) Then Return
+                               t.Stop()
+                               h.Module.YSItemEvent(EventSelectors.EventSelectorType.olITEM_ARRIVE, h.Item("Inbox", "2.eml"), False, f.EntryID, f.StoreID)
+                           End Sub
+        t.Start()
+        ' Were the second call to wait for the first, this frees it after 20 s, so the test fails and does not hang.
+        Using guard As New Threading.Timer(Sub(o) busy.SetValue(h.Module, False), Nothing, 20000, Threading.Timeout.Infinite)
+            Assert.Equal(0, h.Module.YSItemEvent(EventSelectors.EventSelectorType.olITEM_ARRIVE, h.Item("Inbox", "1.eml"), False, f.EntryID, f.StoreID))
+        End Using
+        Assert.Matches("Status:Processing; (\S+)\n.*Status:Busy\n.*Status:Processing; (\S+)\n.*Status:Busy\n.*Status:Error; \2; Error .+\n.*Status:Ready\n" &
+                       ".*Status:Done; \1; Complete\n.*Status:Ready$", String.Join(vbLf, h.Messages))
+        Assert.Equal({"First.pdf"}, Saved())
     End Sub
 
     <Fact>

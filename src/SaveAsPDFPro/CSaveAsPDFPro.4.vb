@@ -81,9 +81,9 @@ Partial Public Class CSaveAsPDFPro
                     myFolder.StoreId = folderStoreId
 
 
-                    Dim myResult As Boolean = SaveOneItem(myRDOMail, rules, olApp, _ErrorText, myFolder)
+                    Dim myResult As Boolean = SaveOneItem(myRDOMail, rules, olApp, rdoMsg, myFolder)
                     ' The rules are saved only when SaveOneItem reports no error text.
-                    If myResult Then rulesAreDirty = True Else rdoMsg = _ErrorText
+                    If myResult Then rulesAreDirty = True
 
                     myFolder = Nothing
                 End If
@@ -156,13 +156,14 @@ Err_:
         Dim errorLine As Int32
         On Error GoTo Err_
         errorLine = 2
-        ' DoEvents can deliver another arrival event while one is in progress. This loop makes a
-        ' second call wait until the first one clears _ProcessPDFBusy. Both exit paths reset the
-        ' flag, so a missed reset would block every later item.
-        While _ProcessPDFBusy
-            Application.DoEvents()
-            Thread.Sleep(100)
-        End While
+        ' DoEvents can deliver another arrival event while one is in progress. That second call
+        ' runs on the same thread, above the first one, so the first one cannot clear
+        ' _ProcessPDFBusy until it returns: it is turned away with an error, not made to wait.
+        ' Both exit paths reset the flag, so a missed reset would turn away every later item.
+        If _ProcessPDFBusy Then
+            ErrorText = "Another email is being saved"
+            Return False
+        End If
         _ProcessPDFBusy = True
         _ErrorText = String.Empty
         ' Rules are evaluated in order, and every matching rule produces its own PDF, so one email
@@ -349,9 +350,10 @@ Err_:
 
         errorLine = 32
         _ProcessPDFBusy = False
-        ' The result depends on the module field _ErrorText, not on the ErrorText parameter. The
-        ' parameter is only set on success.
+        ' The result depends on the module field _ErrorText, which the conversion fills; the
+        ' ErrorText parameter hands it to the caller.
         If _ErrorText.Length Then
+            ErrorText = _ErrorText
             Return False
         Else
             ErrorText = String.Empty
@@ -367,6 +369,7 @@ Err_:
         ' happened.
         myMsg = "Error occurred at line " & errorLine & ".  Reason: " + Err.Description
         YSUtil_MsgBox(myMsg, , "SaveAsPDFPro.SaveOneItem")
+        ErrorText = myMsg
         Return False
     End Function
 
