@@ -250,17 +250,26 @@ Public Class ModuleJobTests
         Dim h0 = Host(open:=False)
         Mail("Inbox", "old.eml", "Old", sent:=Now.AddMinutes(-30))
         Mail("Inbox", "new.eml", "New", sent:=Now.AddMinutes(-2))
+        Mail("Inbox", "newer.eml", "Newer", sent:=Now.AddMinutes(-1))
+        Mail("Reports", "r.eml", "Report", sent:=Now.AddMinutes(-2))
         Dim r = Rule("Timed", h0, "Inbox")
+        Dim reports = h0.Folder("Reports")
+        r.MonitoredFolderList.Add(New COutlookFolder With {.Name = reports.Name, .EntryId = reports.EntryID, .StoreId = reports.StoreID, .FullPathName = reports.FolderPath})
         r.EnabledTimedRuleWanted = True
         r.ConditionSeriesInfo = "start=2026-01-01 08:00;every=1 hours"
         r.TimedRuleNextOccurrence = Now.AddDays(-1).ToString("yyyy-MM-dd HH:mm:ss")
         r.DateLastUsed = Now.AddMinutes(-10)
-        SaveRules(r)
+        Dim ended = Rule("Ended", h0, "Inbox")
+        ended.EnabledTimedRuleWanted = True
+        ended.TimedRuleNextOccurrence = "Series Ended"
+        SaveRules(ended, r)
         Dim h = Host()
+        ' A cancel left from an earlier run does not cut this one short.
+        GetType(CSaveAsPDFPro).GetField("_CancelConversion", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(h.Module, True)
         Dim tick = CType(FieldOf(FieldOf(h.Module, "_m_TimedRuleTimer"), "TimerTickEvent"), [Delegate])
         tick.DynamicInvoke()
-        Assert.Equal({"New.pdf"}, Saved())
-        Dim after = LoadRules().Item(0)
+        Assert.Equal({"New.pdf", "Newer.pdf", "Report.pdf"}, Saved())
+        Dim after = LoadRules().Item(1)
         Assert.True(after.DateLastUsed > Now.AddMinutes(-1))
         Assert.True(CDate(after.TimedRuleNextOccurrence) > CDate(r.TimedRuleNextOccurrence))
         Assert.True(Timer(h).Enabled)

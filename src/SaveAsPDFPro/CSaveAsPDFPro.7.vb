@@ -76,6 +76,8 @@ ProcError:
         ' tick. Both exits below restart it, so the next 5-minute interval counts from the end of
         ' this run.
         m_TimedRuleTimer.StopTimer()
+        ' A cancel left from an earlier run must not cut this one short.
+        _CancelConversion = False
 
         Dim RDOMail As RDOMail
         Dim RulesC As CRules
@@ -99,6 +101,7 @@ ProcError:
         Dim NowDate As DateTime
         Dim StartWindowDate As DateTime
         Dim EndWindowDate As DateTime
+        Dim LastUsedDate As DateTime
 
         Dim StartupFolder As String
 
@@ -149,8 +152,12 @@ ProcError:
                 '  11:05's within the trailing and leading time windows and the rule would be found again and its
                 '  processing would begin again. The date check, however, will prevent the To-Do from having
                 '  the processing actions taken again.  
-                If CDate(MyRule.TimedRuleNextOccurrence) < EndWindowDate Then
+                ' A series that has ended ("Series Ended") has no next date and is passed over.
+                If IsDate(MyRule.TimedRuleNextOccurrence) AndAlso CDate(MyRule.TimedRuleNextOccurrence) < EndWindowDate Then
                     MonitoredFolders = MyRule.MonitoredFolderList
+                    ' Every folder is searched from the rule's last run, not from the time the
+                    ' first folder set below.
+                    LastUsedDate = MyRule.DateLastUsed
                     For k = 0 To MonitoredFolders.Count - 1
                         ResultCase = 4
                         TheFolder = MonitoredFolders.Item(k)
@@ -182,7 +189,7 @@ ProcError:
                             ' The window runs from DateLastUsed to now. Filter excludes the lower
                             ' bound and includes the upper one, so an email on the boundary time
                             ' belongs to the earlier run only.
-                            SqlQuery &= Filter(MyRule.DateLastUsed, Now, SentFolder)
+                            SqlQuery &= Filter(LastUsedDate, Now, SentFolder)
                             If SentFolder Then
                                 SqlQuery &= " ORDER BY SentOn"
                             Else
@@ -198,7 +205,7 @@ ProcError:
                             'CPP's timer says: OK, it's possible to process the job at say 10:59.  If I advance the date before CPP begins
                             'processing at 11:00, I'll miss it.  So, the lesson is: Advance the date, only at the point of actually 
                             'starting the processing.  Otherwise lines of code other than the next few lines will screw up.
-                            NextOccurrence = GetNextOccurrenceDate(MyRule.ConditionSeriesInfo, MyRule.TimedRuleNextOccurrence, MyRule.DateLastUsed)
+                            NextOccurrence = GetNextOccurrenceDate(MyRule.ConditionSeriesInfo, MyRule.TimedRuleNextOccurrence, LastUsedDate)
                             WriteToLog("m_TimedRuleTimer_TimerTick", "NextOccurrence: " & NextOccurrence)
                             MyRule.DateLastUsed = Now()
                             MyRule.TimedRuleNextOccurrence = NextOccurrence.ToString
