@@ -93,6 +93,21 @@ Public Class ModuleJobTests
         Return o.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(o)
     End Function
 
+    ' Answers the next modal dialogs (save prompts) as the user does: True accepts what it proposes, False cancels.
+    Shared Sub AnswerDialogs(ParamArray accept As Boolean())
+        Dim answered As Windows.Forms.Form = Nothing, n = 0
+        Dim t As New Windows.Forms.Timer With {.Interval = 10}
+        AddHandler t.Tick, Sub()
+                               Dim d = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().FirstOrDefault(Function(f) f.Modal AndAlso f IsNot answered)
+                               If d Is Nothing Then Return
+                               answered = d
+                               If accept(n) Then d.AcceptButton.PerformClick() Else d.Close()
+                               n += 1
+                               If n = accept.Length Then t.Stop()
+                           End Sub
+        t.Start()
+    End Sub
+
     <Fact>
     Public Sub StartupRecordsAddInIdAndTellsWhoItIs()
         SaveSetting(Title, Section, "AddInId", "")
@@ -166,6 +181,22 @@ Public Class ModuleJobTests
         Assert.Equal(1, h.Module.YSButtonAction(1, False))
         Assert.Equal({"Alice Archer - Invoice 1001.pdf", "Carol Cole - Lunch_.pdf"}, Saved())
         Assert.All(Saved(), Sub(n) Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(Out, n)).Substring(0, 4)))
+        Assert.Equal({"EngineQueue: SaveAsPDFPro; Status:Busy", "EngineQueue: SaveAsPDFPro; Status:Ready"}, h.Messages)
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsPdfButtonCancelledAtTheSecondPromptWaitsForTheFirstMail()
+        Mail("Inbox", "1.eml", "First")
+        Mail("Inbox", "2.eml", "Second")
+        Dim r = Rule("Save As PDF (toolbar button)")
+        r.PDFFileOptionsPromptBeforeFolderSaveWanted = True
+        SaveRules(r)
+        Dim h = Host()
+        h.SelectItems("Inbox", "1.eml", "2.eml")
+        Directory.CreateDirectory(Out)
+        AnswerDialogs(True, False)
+        Assert.Equal(0, h.Module.YSButtonAction(1, False))
+        Assert.Equal({"Second.pdf"}, Saved())
         Assert.Equal({"EngineQueue: SaveAsPDFPro; Status:Busy", "EngineQueue: SaveAsPDFPro; Status:Ready"}, h.Messages)
     End Sub
 
@@ -273,6 +304,25 @@ Public Class ModuleJobTests
         Assert.True(after.DateLastUsed > Now.AddMinutes(-1))
         Assert.True(CDate(after.TimedRuleNextOccurrence) > CDate(r.TimedRuleNextOccurrence))
         Assert.True(Timer(h).Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub TimedRunCancelledAtItsSavePromptEndsAndRestartsTheTimer()
+        Dim h0 = Host(open:=False)
+        Mail("Inbox", "new.eml", "New", sent:=Now.AddMinutes(-2))
+        Dim r = Rule("Timed", h0, "Inbox")
+        r.EnabledTimedRuleWanted = True
+        r.ConditionSeriesInfo = "start=2026-01-01 08:00;every=1 hours"
+        r.TimedRuleNextOccurrence = Now.AddDays(-1).ToString("yyyy-MM-dd HH:mm:ss")
+        r.PDFFileOptionsPromptBeforeFolderSaveWanted = True
+        SaveRules(r)
+        Dim h = Host()
+        AnswerDialogs(False)
+        CType(FieldOf(FieldOf(h.Module, "_m_TimedRuleTimer"), "TimerTickEvent"), [Delegate]).DynamicInvoke()
+        Assert.Empty(Saved())
+        Assert.True(Timer(h).Enabled)
+        Assert.Empty(Windows.Forms.Application.OpenForms.OfType(Of frmProgress)())
+        Assert.True(LoadRules().Item(0).DateLastUsed > Now.AddMinutes(-1))
     End Sub
 
     <Fact>

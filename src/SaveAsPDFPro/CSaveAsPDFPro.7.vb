@@ -312,7 +312,7 @@ ProcError:
                                             End If
                                         Else
                                             MyRule = Nothing
-                                            Exit Sub
+                                            GoTo CancelRun
                                         End If
                                         _FrmProgress.TopMost = True
 
@@ -325,7 +325,7 @@ ProcError:
                                         SaveFolder = GlobalShared.FetchSaveAttachmentFolder(StartupFolder)
                                         If SaveFolder = String.Empty Then
                                             MyRule = Nothing
-                                            Exit Sub
+                                            GoTo CancelRun
                                         End If
                                         MyRule.PDFFileOptionsSaveAttachmentsFolder = YSUtil_FixPath(SaveFolder)
                                         If MyRule.PDFFileOptionsSaveAttachmentsFolder <> StartupFolder Then
@@ -348,7 +348,7 @@ ProcError:
                                             End If
                                         Else
                                             MyRule = Nothing
-                                            Exit Sub
+                                            GoTo CancelRun
                                         End If
                                         _FrmProgress.TopMost = True
                                     End If
@@ -466,6 +466,7 @@ ProcError:
                                 System.Threading.Thread.Sleep(10)
                             Next
 
+CancelRun:
                             RecordCount = 0
                             ' Waits until conversion slots 1 to 10 are all idle, so the form is
                             ' closed and the slots disposed only after the last conversion ends.
@@ -503,6 +504,8 @@ ProcError:
                             GlobalShared.m_FrmProgress = Nothing
 
                             DisposeCProcessPDF()
+                            ' A cancelled save prompt (MyRule cleared) ends the whole run here.
+                            If MyRule Is Nothing Then GoTo SaveRules
 SkipFolder:
                             Records = Nothing
                         End If
@@ -515,8 +518,8 @@ SkipFolder:
         Next j
 
 SaveRules:
-        ' Reached after every rule, and also directly when loading fails, so the timer is always
-        ' restarted on a normal exit.
+        ' Reached after every rule, and also directly when loading fails or a save prompt is
+        ' cancelled, so the timer is always restarted on a normal exit.
         ReturnBool = RulesC.Save("")
         RulesC = Nothing
         StartTimer()
