@@ -58,6 +58,12 @@ Partial Public Class CSaveAsPDFPro
 
                 rule.MonitoredFolderList.Add(outlookFolder)
 
+                Dim rules As New SaveAsPDFShared.CRules
+                If (rules.Load("")) Then
+                    rules.Add(rule)
+                    rules.Save("")
+                End If
+
                 outlookFolder = Nothing
                 rootFolder = Nothing
                 [nameSpace] = Nothing
