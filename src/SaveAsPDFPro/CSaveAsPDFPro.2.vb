@@ -327,7 +327,7 @@ Partial Public Class CSaveAsPDFPro
                         rule.PDFFileOptionsSaveAllAsOneWanted = True
                         rule.PDFFileOptionsMonolithicFileWanted = True
                         rule.PDFFileOptionsSaveFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails"
-                        rule.PDFFileOptionsMonolithicFileName = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails\Arcihve.PDF"
+                        rule.PDFFileOptionsMonolithicFileName = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails\Archive.PDF"
                         rule.PortfolioSettingsPDFPortfolioFileName = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails\Portfolio.PDF"
                         rule.PDFFileOptionsSaveAttachmentsFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails"
                         rules.Add(rule)
@@ -492,7 +492,7 @@ Partial Public Class CSaveAsPDFPro
                     rule.PDFFileOptionsSaveAllAsOneWanted = True
                     rule.PDFFileOptionsMonolithicFileWanted = True
                     rule.PDFFileOptionsSaveFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails"
-                    rule.PDFFileOptionsMonolithicFileName = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails\Arcihve.PDF"
+                    rule.PDFFileOptionsMonolithicFileName = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails\Archive.PDF"
                     rule.PortfolioSettingsPDFPortfolioFileName = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails\Portfolio.PDF"
                     rule.PDFFileOptionsSaveAttachmentsFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails"
 

@@ -584,7 +584,9 @@ L0:
         If GlobalShared._TotalPDFErrorCount = 0 Then
             If bExceptionSuppressSuccessWanted = False Then
                 Dim monetaryPlace As CheckState = CheckState.Unchecked
-                InfoBox.InformationBox.Show("Successfully saved " & GlobalShared._TotalPDFCount & " emails with " & GlobalShared._TotalPDFErrorCount & " errors", monetaryPlace, m_friendlyName, New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico"), InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                Dim appIcon As New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico")
+                InfoBox.InformationBox.Show("Successfully saved " & GlobalShared._TotalPDFCount & " emails with " & GlobalShared._TotalPDFErrorCount & " errors", monetaryPlace, m_friendlyName, appIcon, InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                appIcon.Dispose()
                 ' A checked box stops this summary from showing on later runs.
                 If monetaryPlace = CheckState.Checked Then
                     SaveSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressSuccessWanted", "True")
@@ -594,7 +596,9 @@ L0:
         Else
             If bExceptionSuppressWarningsWanted = False Then
                 Dim monetaryPlace As CheckState = CheckState.Indeterminate
-                InfoBox.InformationBox.Show("Failed to save email count " & GlobalShared._TotalPDFErrorCount & " of " & GlobalShared._TotalPDFCount & " emails", monetaryPlace, m_friendlyName, New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico"), InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                Dim appIcon As New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico")
+                InfoBox.InformationBox.Show("Failed to save email count " & GlobalShared._TotalPDFErrorCount & " of " & GlobalShared._TotalPDFCount & " emails", monetaryPlace, m_friendlyName, appIcon, InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                appIcon.Dispose()
                 If monetaryPlace = CheckState.Checked Then
                     SaveSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressWarningsWanted", "True")
                     bExceptionSuppressWarningsWanted = True

@@ -312,13 +312,15 @@ Err_:
                         If _ErrorText = String.Empty Then
                             If Not exceptionSuppressSuccessWanted Then
                                 Dim LocalCheckState As CheckState = CheckState.Unchecked
+                                Dim appIcon As New Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico")
                                 ' Checking the box saves a setting that suppresses this notice
                                 ' from then on.
                                 InformationBox.Show("Successfully saved email to '" & lsfp & "'",
                                                 LocalCheckState,
                                                 m_friendlyName,
-                                                New Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico"),
+                                                appIcon,
                                                 InformationBoxCheckBox.Show, InformationBoxOrder.TopMost)
+                                appIcon.Dispose()
                                 If LocalCheckState = CheckState.Checked Then
                                     SaveSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressSuccessWanted", "True")
                                     exceptionSuppressSuccessWanted = True
@@ -328,11 +330,13 @@ Err_:
                         Else
                             If Not exceptionSuppressWarningsWanted Then
                                 Dim failedCheckState As CheckState = CheckState.Indeterminate
+                                Dim appIcon As New System.Drawing.Icon(My.Application.Info.DirectoryPath + "\Images\ElnetoSoftware.ico")
                                 InformationBox.Show("Failed to save email to " & lsfp,
                                                 failedCheckState,
                                                 m_friendlyName,
-                                                New System.Drawing.Icon(My.Application.Info.DirectoryPath + "\Images\ElnetoSoftware.ico"),
+                                                appIcon,
                                                 InformationBoxCheckBox.Show, InformationBoxOrder.TopMost)
+                                appIcon.Dispose()
                                 If failedCheckState = CheckState.Checked Then
                                     SaveSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressWarningsWanted", "True")
                                     exceptionSuppressWarningsWanted = True

@@ -222,6 +222,7 @@ L0:
                 _CProcessPDFPro9 = New CProcessPDF
                 _CProcessPDFPro10 = New CProcessPDF
             End If
+            Return True
 
         Catch ex As Exception
             YSUtil_MsgBox("Error occurred.  Reason: " & ex.Message, , "SaveAsPDFPro.InitCProcessPDF")
@@ -248,6 +249,7 @@ L0:
                 _CProcessPDFPro9.Dispose()
                 _CProcessPDFPro10.Dispose()
             End If
+            Return True
 
         Catch ex As Exception
             YSUtil_MsgBox("Error occurred.  Reason: " & ex.Message, , "SaveAsPDFPro.DisposeCProcessPDF")
