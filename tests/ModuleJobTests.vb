@@ -93,6 +93,21 @@ Public Class ModuleJobTests
         Return o.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(o)
     End Function
 
+    ' Answers the next modal dialogs (save prompts) as the user does: True accepts what it proposes, False cancels.
+    Shared Sub AnswerDialogs(ParamArray accept As Boolean())
+        Dim answered As Windows.Forms.Form = Nothing, n = 0
+        Dim t As New Windows.Forms.Timer With {.Interval = 10}
+        AddHandler t.Tick, Sub()
+                               Dim d = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().FirstOrDefault(Function(f) f.Modal AndAlso f IsNot answered)
+                               If d Is Nothing Then Return
+                               answered = d
+                               If accept(n) Then d.AcceptButton.PerformClick() Else d.Close()
+                               n += 1
+                               If n = accept.Length Then t.Stop()
+                           End Sub
+        t.Start()
+    End Sub
+
     <Fact>
     Public Sub StartupRecordsAddInIdAndTellsWhoItIs()
         SaveSetting(Title, Section, "AddInId", "")
@@ -128,14 +143,29 @@ Public Class ModuleJobTests
     End Sub
 
     <Fact>
-    Public Sub InspectorOpenAddsAButtonForSentMailOnly()
+    Public Sub InspectorOpenAddsAButtonForSentMailOnlyThatSavesTheMailOpenInIt()
         Mail("Inbox", "sent.eml", "Sent one")
+        Mail("Inbox", "other.eml", "Selected one")
         Mail("Drafts", "draft.eml", "Not sent yet")
+        SaveRules(Rule("Save As PDF (toolbar button)"))
         Dim h = Host()
         Assert.Equal(0, h.Module.YSInspectorOpen(New Microsoft.Office.Interop.Outlook.Inspector(h.Item("Inbox", "sent.eml"))))
         Assert.Equal({2}, h.InspectorButtons)
         h.Module.YSInspectorOpen(New Microsoft.Office.Interop.Outlook.Inspector(h.Item("Drafts", "draft.eml")))
         Assert.Equal({2}, h.InspectorButtons)
+
+        h.SelectItems("Inbox", "other.eml")
+        h.App.ActiveInspector = New Microsoft.Office.Interop.Outlook.Inspector(h.Item("Inbox", "sent.eml"))
+        Assert.Equal(1, h.Module.YSButtonAction(2, False))
+        Assert.Equal({"Sent one.pdf"}, Saved())
+        ' With no inspector in front the click fails before the progress form is made; the next click still runs.
+        h.App.ActiveInspector = Nothing
+        h.Messages.Clear()
+        Assert.Equal(0, h.Module.YSButtonAction(2, False))
+        Assert.Equal({"EngineQueue: SaveAsPDFPro; Status:Busy", "EngineQueue: SaveAsPDFPro; Status:Ready"}, h.Messages)
+        h.App.ActiveInspector = New Microsoft.Office.Interop.Outlook.Inspector(h.Item("Inbox", "other.eml"))
+        Assert.Equal(1, h.Module.YSButtonAction(2, False))
+        Assert.Equal({"Selected one.pdf", "Sent one.pdf"}, Saved())
     End Sub
 
     <Fact>
@@ -151,6 +181,22 @@ Public Class ModuleJobTests
         Assert.Equal(1, h.Module.YSButtonAction(1, False))
         Assert.Equal({"Alice Archer - Invoice 1001.pdf", "Carol Cole - Lunch_.pdf"}, Saved())
         Assert.All(Saved(), Sub(n) Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(Out, n)).Substring(0, 4)))
+        Assert.Equal({"EngineQueue: SaveAsPDFPro; Status:Busy", "EngineQueue: SaveAsPDFPro; Status:Ready"}, h.Messages)
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsPdfButtonCancelledAtTheSecondPromptWaitsForTheFirstMail()
+        Mail("Inbox", "1.eml", "First")
+        Mail("Inbox", "2.eml", "Second")
+        Dim r = Rule("Save As PDF (toolbar button)")
+        r.PDFFileOptionsPromptBeforeFolderSaveWanted = True
+        SaveRules(r)
+        Dim h = Host()
+        h.SelectItems("Inbox", "1.eml", "2.eml")
+        Directory.CreateDirectory(Out)
+        AnswerDialogs(True, False)
+        Assert.Equal(0, h.Module.YSButtonAction(1, False))
+        Assert.Equal({"Second.pdf"}, Saved())
         Assert.Equal({"EngineQueue: SaveAsPDFPro; Status:Busy", "EngineQueue: SaveAsPDFPro; Status:Ready"}, h.Messages)
     End Sub
 
@@ -195,6 +241,39 @@ Public Class ModuleJobTests
         Directory.Delete(Out, True)
         File.WriteAllText(Out, "a file where the folder should be")
         Assert.Matches("Status:Error; \S+; Error .+\n.*Status:Ready$", arrive("3.eml", "Invoice 1002"))
+        ' A Bates number with letters stops the save in SaveOneItem itself: the engine hears an error, not Done.
+        File.Delete(Out)
+        r.ActionsWatermarkFooterWanted = True
+        r.ActionsWatermarkFooterLeft = "Bates Number"
+        r.PDFFileOptionsBates = "ABC0001"
+        SaveRules(r)
+        Assert.Matches("Status:Error; \S+; Error .+\n.*Status:Ready$", arrive("4.eml", "Invoice 1003"))
+        Assert.Empty(Saved())
+    End Sub
+
+    <Fact>
+    Public Sub MailArrivingWhileAnotherIsSavedIsTurnedAwayNotWaitedFor()
+        SaveRules(Rule("All", Host(open:=False), "Inbox"))
+        Mail("Inbox", "1.eml", "First")
+        Mail("Inbox", "2.eml", "Second")
+        Dim h = Host()
+        Dim f = h.Folder("Inbox")
+        Dim busy = GetType(CSaveAsPDFPro).GetField("_ProcessPDFBusy", BindingFlags.NonPublic Or BindingFlags.Instance)
+        ' The host hands over the second arrival while the first one pumps messages, on the same thread.
+        Dim t As New Windows.Forms.Timer With {.Interval = 10}
+        AddHandler t.Tick, Sub()
+                               If Not CBool(busy.GetValue(h.Module)) Then Return
+                               t.Stop()
+                               h.Module.YSItemEvent(EventSelectors.EventSelectorType.olITEM_ARRIVE, h.Item("Inbox", "2.eml"), False, f.EntryID, f.StoreID)
+                           End Sub
+        t.Start()
+        ' Were the second call to wait for the first, this frees it after 20 s, so the test fails and does not hang.
+        Using guard As New Threading.Timer(Sub(o) busy.SetValue(h.Module, False), Nothing, 20000, Threading.Timeout.Infinite)
+            Assert.Equal(0, h.Module.YSItemEvent(EventSelectors.EventSelectorType.olITEM_ARRIVE, h.Item("Inbox", "1.eml"), False, f.EntryID, f.StoreID))
+        End Using
+        Assert.Matches("Status:Processing; (\S+)\n.*Status:Busy\n.*Status:Processing; (\S+)\n.*Status:Busy\n.*Status:Error; \2; Error .+\n.*Status:Ready\n" &
+                       ".*Status:Done; \1; Complete\n.*Status:Ready$", String.Join(vbLf, h.Messages))
+        Assert.Equal({"First.pdf"}, Saved())
     End Sub
 
     <Fact>
@@ -202,20 +281,48 @@ Public Class ModuleJobTests
         Dim h0 = Host(open:=False)
         Mail("Inbox", "old.eml", "Old", sent:=Now.AddMinutes(-30))
         Mail("Inbox", "new.eml", "New", sent:=Now.AddMinutes(-2))
+        Mail("Inbox", "newer.eml", "Newer", sent:=Now.AddMinutes(-1))
+        Mail("Reports", "r.eml", "Report", sent:=Now.AddMinutes(-2))
         Dim r = Rule("Timed", h0, "Inbox")
+        Dim reports = h0.Folder("Reports")
+        r.MonitoredFolderList.Add(New COutlookFolder With {.Name = reports.Name, .EntryId = reports.EntryID, .StoreId = reports.StoreID, .FullPathName = reports.FolderPath})
         r.EnabledTimedRuleWanted = True
         r.ConditionSeriesInfo = "start=2026-01-01 08:00;every=1 hours"
         r.TimedRuleNextOccurrence = Now.AddDays(-1).ToString("yyyy-MM-dd HH:mm:ss")
         r.DateLastUsed = Now.AddMinutes(-10)
-        SaveRules(r)
+        Dim ended = Rule("Ended", h0, "Inbox")
+        ended.EnabledTimedRuleWanted = True
+        ended.TimedRuleNextOccurrence = "Series Ended"
+        SaveRules(ended, r)
         Dim h = Host()
+        ' A cancel left from an earlier run does not cut this one short.
+        GetType(CSaveAsPDFPro).GetField("_CancelConversion", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(h.Module, True)
         Dim tick = CType(FieldOf(FieldOf(h.Module, "_m_TimedRuleTimer"), "TimerTickEvent"), [Delegate])
         tick.DynamicInvoke()
-        Assert.Equal({"New.pdf"}, Saved())
-        Dim after = LoadRules().Item(0)
+        Assert.Equal({"New.pdf", "Newer.pdf", "Report.pdf"}, Saved())
+        Dim after = LoadRules().Item(1)
         Assert.True(after.DateLastUsed > Now.AddMinutes(-1))
         Assert.True(CDate(after.TimedRuleNextOccurrence) > CDate(r.TimedRuleNextOccurrence))
         Assert.True(Timer(h).Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub TimedRunCancelledAtItsSavePromptEndsAndRestartsTheTimer()
+        Dim h0 = Host(open:=False)
+        Mail("Inbox", "new.eml", "New", sent:=Now.AddMinutes(-2))
+        Dim r = Rule("Timed", h0, "Inbox")
+        r.EnabledTimedRuleWanted = True
+        r.ConditionSeriesInfo = "start=2026-01-01 08:00;every=1 hours"
+        r.TimedRuleNextOccurrence = Now.AddDays(-1).ToString("yyyy-MM-dd HH:mm:ss")
+        r.PDFFileOptionsPromptBeforeFolderSaveWanted = True
+        SaveRules(r)
+        Dim h = Host()
+        AnswerDialogs(False)
+        CType(FieldOf(FieldOf(h.Module, "_m_TimedRuleTimer"), "TimerTickEvent"), [Delegate]).DynamicInvoke()
+        Assert.Empty(Saved())
+        Assert.True(Timer(h).Enabled)
+        Assert.Empty(Windows.Forms.Application.OpenForms.OfType(Of frmProgress)())
+        Assert.True(LoadRules().Item(0).DateLastUsed > Now.AddMinutes(-1))
     End Sub
 
     <Fact>

@@ -58,6 +58,12 @@ Partial Public Class CSaveAsPDFPro
 
                 rule.MonitoredFolderList.Add(outlookFolder)
 
+                Dim rules As New SaveAsPDFShared.CRules
+                If (rules.Load("")) Then
+                    rules.Add(rule)
+                    rules.Save("")
+                End If
+
                 outlookFolder = Nothing
                 rootFolder = Nothing
                 [nameSpace] = Nothing
@@ -321,7 +327,7 @@ Partial Public Class CSaveAsPDFPro
                         rule.PDFFileOptionsSaveAllAsOneWanted = True
                         rule.PDFFileOptionsMonolithicFileWanted = True
                         rule.PDFFileOptionsSaveFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails"
-                        rule.PDFFileOptionsMonolithicFileName = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails\Arcihve.PDF"
+                        rule.PDFFileOptionsMonolithicFileName = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails\Archive.PDF"
                         rule.PortfolioSettingsPDFPortfolioFileName = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails\Portfolio.PDF"
                         rule.PDFFileOptionsSaveAttachmentsFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails"
                         rules.Add(rule)
@@ -486,7 +492,7 @@ Partial Public Class CSaveAsPDFPro
                     rule.PDFFileOptionsSaveAllAsOneWanted = True
                     rule.PDFFileOptionsMonolithicFileWanted = True
                     rule.PDFFileOptionsSaveFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails"
-                    rule.PDFFileOptionsMonolithicFileName = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails\Arcihve.PDF"
+                    rule.PDFFileOptionsMonolithicFileName = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails\Archive.PDF"
                     rule.PortfolioSettingsPDFPortfolioFileName = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails\Portfolio.PDF"
                     rule.PDFFileOptionsSaveAttachmentsFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) & "\ExportedEmails"
 

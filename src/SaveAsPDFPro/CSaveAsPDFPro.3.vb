@@ -270,8 +270,16 @@ L0:
         Dim olApplication As Outlook.Application = m_engine.olApp
         Dim olExplorer As Outlook.Explorer = olApplication.ActiveExplorer
 
-        Dim objFolder As Outlook.MAPIFolder = olExplorer.CurrentFolder
-        Dim selectedItems As Outlook.Selection = olExplorer.Selection
+        Dim objFolder As Outlook.MAPIFolder
+        Dim selectedItems As Object
+        ' The inspector button saves the message open in the inspector, not the explorer's selection.
+        If buttonId = m_inspectorButton Then
+            selectedItems = New Collection From {olApplication.ActiveInspector.CurrentItem}
+            objFolder = selectedItems(1).Parent
+        Else
+            objFolder = olExplorer.CurrentFolder
+            selectedItems = olExplorer.Selection
+        End If
 
         WriteToLog("YSButtonAction", "Preparing to examine " & selectedItems.Count & " items in folder " & objFolder.FolderPath)
         Stage = 6
@@ -347,8 +355,13 @@ L0:
                     End If
                 Else
                     ' When the user cancels the dialog, the whole run stops. This cleanup must
-                    ' match the normal ending: close the progress form, clear the busy flag and
-                    ' send Ready.
+                    ' match the normal ending: wait for the items already queued, release the
+                    ' processors, close the progress form, clear the busy flag and send Ready.
+                    While _CProcessPDFBusy(1) Or _CProcessPDFBusy(2) Or _CProcessPDFBusy(3) Or _CProcessPDFBusy(4) Or _CProcessPDFBusy(5) Or _CProcessPDFBusy(6) Or _CProcessPDFBusy(7) Or _CProcessPDFBusy(8) Or _CProcessPDFBusy(9) Or _CProcessPDFBusy(10)
+                        System.Windows.Forms.Application.DoEvents()
+                        Thread.Sleep(100)
+                    End While
+                    DisposeCProcessPDF()
                     Rule = Nothing
                     objFolder = Nothing
                     olExplorer = Nothing
@@ -376,6 +389,11 @@ L0:
                         oRules.Save("")
                     End If
                 Else
+                    While _CProcessPDFBusy(1) Or _CProcessPDFBusy(2) Or _CProcessPDFBusy(3) Or _CProcessPDFBusy(4) Or _CProcessPDFBusy(5) Or _CProcessPDFBusy(6) Or _CProcessPDFBusy(7) Or _CProcessPDFBusy(8) Or _CProcessPDFBusy(9) Or _CProcessPDFBusy(10)
+                        System.Windows.Forms.Application.DoEvents()
+                        Thread.Sleep(100)
+                    End While
+                    DisposeCProcessPDF()
                     Rule = Nothing
                     objFolder = Nothing
                     olExplorer = Nothing
@@ -405,6 +423,11 @@ L0:
                         oRules.Save("")
                     End If
                 Else
+                    While _CProcessPDFBusy(1) Or _CProcessPDFBusy(2) Or _CProcessPDFBusy(3) Or _CProcessPDFBusy(4) Or _CProcessPDFBusy(5) Or _CProcessPDFBusy(6) Or _CProcessPDFBusy(7) Or _CProcessPDFBusy(8) Or _CProcessPDFBusy(9) Or _CProcessPDFBusy(10)
+                        System.Windows.Forms.Application.DoEvents()
+                        Thread.Sleep(100)
+                    End While
+                    DisposeCProcessPDF()
                     Rule = Nothing
                     objFolder = Nothing
                     olExplorer = Nothing
@@ -561,7 +584,9 @@ L0:
         If GlobalShared._TotalPDFErrorCount = 0 Then
             If bExceptionSuppressSuccessWanted = False Then
                 Dim monetaryPlace As CheckState = CheckState.Unchecked
-                InfoBox.InformationBox.Show("Successfully saved " & GlobalShared._TotalPDFCount & " emails with " & GlobalShared._TotalPDFErrorCount & " errors", monetaryPlace, m_friendlyName, New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico"), InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                Dim appIcon As New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico")
+                InfoBox.InformationBox.Show("Successfully saved " & GlobalShared._TotalPDFCount & " emails with " & GlobalShared._TotalPDFErrorCount & " errors", monetaryPlace, m_friendlyName, appIcon, InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                appIcon.Dispose()
                 ' A checked box stops this summary from showing on later runs.
                 If monetaryPlace = CheckState.Checked Then
                     SaveSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressSuccessWanted", "True")
@@ -571,7 +596,9 @@ L0:
         Else
             If bExceptionSuppressWarningsWanted = False Then
                 Dim monetaryPlace As CheckState = CheckState.Indeterminate
-                InfoBox.InformationBox.Show("Failed to save email count " & GlobalShared._TotalPDFErrorCount & " of " & GlobalShared._TotalPDFCount & " emails", monetaryPlace, m_friendlyName, New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico"), InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                Dim appIcon As New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico")
+                InfoBox.InformationBox.Show("Failed to save email count " & GlobalShared._TotalPDFErrorCount & " of " & GlobalShared._TotalPDFCount & " emails", monetaryPlace, m_friendlyName, appIcon, InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                appIcon.Dispose()
                 If monetaryPlace = CheckState.Checked Then
                     SaveSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressWarningsWanted", "True")
                     bExceptionSuppressWarningsWanted = True
@@ -599,7 +626,7 @@ L0:
 
         YSUtil_MsgBox(Message, MsgBoxResult.Ok, "SaveAsPDFPro.ButtonAction")
 
-        _FrmProgress.Close()
+        _FrmProgress?.Close()
         _FrmProgress = Nothing
         GlobalShared.m_FrmProgress = Nothing
         _ProcessingMultiPDFBusy = False

@@ -76,6 +76,8 @@ ProcError:
         ' tick. Both exits below restart it, so the next 5-minute interval counts from the end of
         ' this run.
         m_TimedRuleTimer.StopTimer()
+        ' A cancel left from an earlier run must not cut this one short.
+        _CancelConversion = False
 
         Dim RDOMail As RDOMail
         Dim RulesC As CRules
@@ -99,6 +101,7 @@ ProcError:
         Dim NowDate As DateTime
         Dim StartWindowDate As DateTime
         Dim EndWindowDate As DateTime
+        Dim LastUsedDate As DateTime
 
         Dim StartupFolder As String
 
@@ -149,8 +152,12 @@ ProcError:
                 '  11:05's within the trailing and leading time windows and the rule would be found again and its
                 '  processing would begin again. The date check, however, will prevent the To-Do from having
                 '  the processing actions taken again.  
-                If CDate(MyRule.TimedRuleNextOccurrence) < EndWindowDate Then
+                ' A series that has ended ("Series Ended") has no next date and is passed over.
+                If IsDate(MyRule.TimedRuleNextOccurrence) AndAlso CDate(MyRule.TimedRuleNextOccurrence) < EndWindowDate Then
                     MonitoredFolders = MyRule.MonitoredFolderList
+                    ' Every folder is searched from the rule's last run, not from the time the
+                    ' first folder set below.
+                    LastUsedDate = MyRule.DateLastUsed
                     For k = 0 To MonitoredFolders.Count - 1
                         ResultCase = 4
                         TheFolder = MonitoredFolders.Item(k)
@@ -182,7 +189,7 @@ ProcError:
                             ' The window runs from DateLastUsed to now. Filter excludes the lower
                             ' bound and includes the upper one, so an email on the boundary time
                             ' belongs to the earlier run only.
-                            SqlQuery &= Filter(MyRule.DateLastUsed, Now, SentFolder)
+                            SqlQuery &= Filter(LastUsedDate, Now, SentFolder)
                             If SentFolder Then
                                 SqlQuery &= " ORDER BY SentOn"
                             Else
@@ -198,7 +205,7 @@ ProcError:
                             'CPP's timer says: OK, it's possible to process the job at say 10:59.  If I advance the date before CPP begins
                             'processing at 11:00, I'll miss it.  So, the lesson is: Advance the date, only at the point of actually 
                             'starting the processing.  Otherwise lines of code other than the next few lines will screw up.
-                            NextOccurrence = GetNextOccurrenceDate(MyRule.ConditionSeriesInfo, MyRule.TimedRuleNextOccurrence, MyRule.DateLastUsed)
+                            NextOccurrence = GetNextOccurrenceDate(MyRule.ConditionSeriesInfo, MyRule.TimedRuleNextOccurrence, LastUsedDate)
                             WriteToLog("m_TimedRuleTimer_TimerTick", "NextOccurrence: " & NextOccurrence)
                             MyRule.DateLastUsed = Now()
                             MyRule.TimedRuleNextOccurrence = NextOccurrence.ToString
@@ -305,7 +312,7 @@ ProcError:
                                             End If
                                         Else
                                             MyRule = Nothing
-                                            Exit Sub
+                                            GoTo CancelRun
                                         End If
                                         _FrmProgress.TopMost = True
 
@@ -318,7 +325,7 @@ ProcError:
                                         SaveFolder = GlobalShared.FetchSaveAttachmentFolder(StartupFolder)
                                         If SaveFolder = String.Empty Then
                                             MyRule = Nothing
-                                            Exit Sub
+                                            GoTo CancelRun
                                         End If
                                         MyRule.PDFFileOptionsSaveAttachmentsFolder = YSUtil_FixPath(SaveFolder)
                                         If MyRule.PDFFileOptionsSaveAttachmentsFolder <> StartupFolder Then
@@ -341,7 +348,7 @@ ProcError:
                                             End If
                                         Else
                                             MyRule = Nothing
-                                            Exit Sub
+                                            GoTo CancelRun
                                         End If
                                         _FrmProgress.TopMost = True
                                     End If
@@ -459,6 +466,7 @@ ProcError:
                                 System.Threading.Thread.Sleep(10)
                             Next
 
+CancelRun:
                             RecordCount = 0
                             ' Waits until conversion slots 1 to 10 are all idle, so the form is
                             ' closed and the slots disposed only after the last conversion ends.
@@ -496,6 +504,8 @@ ProcError:
                             GlobalShared.m_FrmProgress = Nothing
 
                             DisposeCProcessPDF()
+                            ' A cancelled save prompt (MyRule cleared) ends the whole run here.
+                            If MyRule Is Nothing Then GoTo SaveRules
 SkipFolder:
                             Records = Nothing
                         End If
@@ -508,8 +518,8 @@ SkipFolder:
         Next j
 
 SaveRules:
-        ' Reached after every rule, and also directly when loading fails, so the timer is always
-        ' restarted on a normal exit.
+        ' Reached after every rule, and also directly when loading fails or a save prompt is
+        ' cancelled, so the timer is always restarted on a normal exit.
         ReturnBool = RulesC.Save("")
         RulesC = Nothing
         StartTimer()
