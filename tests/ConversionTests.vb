@@ -13,9 +13,11 @@ Public Class ConversionTests
     Public Sub New()
         Dim app As New Microsoft.Office.Interop.Outlook.Application(Path.Combine(Root, "Store"))
         Session = New Redemption.RDOSession With {.MAPIOBJECT = app.GetNamespace("MAPI").MAPIOBJECT}
+        Environment.SetEnvironmentVariable("SAVEASPDF_APPDATA", Root)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("SAVEASPDF_APPDATA", Nothing)
         Directory.Delete(Root, True)
     End Sub
 
@@ -47,6 +49,11 @@ Public Class ConversionTests
         p.ProcessInfo.AttchmentBates = attachmentBates
         Assert.True(p.ProcessToPDF(), p.ProcessInfo.ErrorText)
         Return p.ProcessInfo.SavedFileName
+    End Function
+
+    ''' <summary>The lines that source wrote to this test's Log.txt.</summary>
+    Private Function Logged(source As String) As String()
+        Return File.ReadAllLines(Path.Combine(Root, "Log.txt")).Where(Function(l) l.Contains(vbTab & source & vbTab)).ToArray()
     End Function
 
     ''' <summary>The text shown on each page (Tj/TJ strings), one string a page.</summary>
@@ -110,10 +117,12 @@ Public Class ConversionTests
     <Fact>
     Public Sub UnreadableAttachmentIsKeptRawAndTheMailStillSaved()
         Dim broken As Byte() = Encoding.ASCII.GetBytes("this is not an image")
-        Dim pdf = Save(NewRule(), PutMail("Scan attached", "See the scan.", "scan.png", broken))
+        Dim pdf = Save(NewRule(), PutMail("Scan attached", "See the scan.", "scan.png", broken, "report.docx", broken))
         Assert.Contains("See the scan.", String.Join(" ", Pages(pdf)))
         Assert.Equal(broken, File.ReadAllBytes(Path.Combine(Root, "Att", "scan.png")))
         Assert.False(File.Exists(Path.Combine(Root, "Att", "scan.pdf")))
+        Assert.Equal(broken, File.ReadAllBytes(Path.Combine(Root, "Att", "report.docx")))
+        Assert.Single(Logged("SaveAsPDFPro.OpenWordDoc"))
     End Sub
 
     <Fact>

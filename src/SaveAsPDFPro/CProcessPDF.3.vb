@@ -33,7 +33,7 @@ Partial Public Class CProcessPDF
 
         ' Every failed attempt counts toward the limit of 20. Only the three busy or unavailable
         ' messages wait a second and are kept in lastError; any other error is shown at once and
-        ' the open is tried again.
+        ' ends the tries.
         While wDoc Is Nothing And numTries < 20
             Try
                 ' The stored string is converted to Boolean; with nothing saved, the default
@@ -87,12 +87,13 @@ Partial Public Class CProcessPDF
                 Else
                     msg = "Error occurred at line " & iErrLine & " Process #" & ProcessInfo.ProcessNumber & ".  Reason: " & ex.Message
                     YSUtil_MsgBox(msg, vbOK, "SaveAsPDFPro.OpenWordDoc")
+                    Exit While
                 End If
                 numTries = numTries + 1
             End Try
         End While
 
-        ' lastError.Length is used as a Boolean, so this message appears only when all 20 tries
+        ' lastError.Length is used as a Boolean, so this message appears only when the tries
         ' failed and at least one of them was a retried busy error.
         If wDoc Is Nothing And lastError.Length Then
             msg = "Error occurred at line " & iErrLine & " Process #" & ProcessInfo.ProcessNumber & ".  Reason: " & lastError
