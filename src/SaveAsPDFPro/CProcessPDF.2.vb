@@ -476,8 +476,8 @@ ErrorHandler:
 
     ''' <summary>
     ''' Starts Word with up to 20 attempts. "RPC server unavailable" and "application busy" errors
-    ''' wait about a second and retry quietly. Any other error shows a message box on each attempt
-    ''' and still retries. The worst case is roughly 20 seconds of waiting.
+    ''' wait about a second and retry quietly. Any other error shows a message box and ends the
+    ''' attempts. The worst case is roughly 20 seconds of waiting.
     ''' </summary>
     Private Function OpenWord() As Boolean
         Dim LineNumber As Integer
@@ -523,6 +523,7 @@ ErrorHandler:
                     mErrorMessage = ex.Message
                 Else
                     CYSUtil.YSUtil_MsgBox("Error occurred at line " & LineNumber & " Process #" & ProcessInfo.ProcessNumber & ".  Reason: " & ex.Message, MsgBoxResult.Ok, "SaveAsPDFPro.OpenWord")
+                    Exit Do
                 End If
                 TryCount += 1
             End Try
