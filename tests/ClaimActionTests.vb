@@ -59,13 +59,15 @@ Public Class ClaimActionTests
     Public Sub ForwardsOnlyTheMailWhoseClaimNumberDiffersFromTheService()
         Dim matching = PutMail("Report 2019-4471 received", "Tue, 14 May 2019 09:00:00 +0000")
         Dim differing = PutMail("Report 2019-5000 received", "Tue, 14 May 2019 11:30:00 +0000")
-        Dim stamp = Function(m As Redemption.RDOMail) m.ReceivedTime.ToString("yyyy-MM-ddThh:mm:ss")
+        Dim afternoon = PutMail("Report 2019-4480 received", "Tue, 14 May 2019 16:45:00 +0000")
+        Dim stamp = Function(m As Redemption.RDOMail) m.ReceivedTime.ToString("yyyy-MM-ddTHH:mm:ss")
         Dim rule As New CRule With {.Enabled = True, .PDFFileOptionsRenameWanted = False, .PDFFileOptionsSaveFolder = Path.Combine(Root, "Out"), .CustomActionsWanted = True,
-            .CustomActionsDebuggingWanted = True, .CustomActionsURL = StartService(stamp(matching) & vbTab & "2019-4471", stamp(differing) & ";2019-4471"),
+            .CustomActionsDebuggingWanted = True, .CustomActionsURL = StartService(stamp(matching) & vbTab & "2019-4471", stamp(differing) & ";2019-4471", stamp(afternoon) & ";2019-4480"),
             .CustomActionsSystemID = "PDF", .CustomActionsUserID = "robot", .CustomActionsPassword = "s&cret", .CustomActionsErrorEmailAddress = "claims@example.com"}
         Dim sent = Function() Session.GetDefaultFolder(Redemption.rdoDefaultFolders.olFolderSentMail).Items
 
         Save(rule, matching)
+        Save(rule, afternoon)
         Assert.Equal(0, sent().Count)
 
         Dim pdf = Save(rule, differing)

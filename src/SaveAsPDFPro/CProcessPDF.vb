@@ -150,7 +150,7 @@ Namespace SaveAsPDFPro
           sClaimNumber = CaptureMyReportNumber.Value
           WriteToLog("SaveToPDF", "Regex Claim Result: " + sClaimNumber)
 
-          DoSendSoapXML(sRptTimestamp.ToString("yyyy-MM-ddThh:mm:ss"), sClaimNumber, bndClaimNumer, bndClaimNumerServer)
+          DoSendSoapXML(sRptTimestamp.ToString("yyyy-MM-ddTHH:mm:ss"), sClaimNumber, bndClaimNumer, bndClaimNumerServer)
 
           ' A copy is forwarded only when the service sent back a message in bndClaimNumer or its
           ' claim number differs from the one in the subject. With no claim in the subject and an
@@ -189,7 +189,7 @@ Namespace SaveAsPDFPro
               Thread.Sleep(200)
             End While
 
-            SendEmail(rdoSession, sClaimNumber, sRptTimestamp.ToString("yyyy-MM-ddThh:mm:ss"), bndClaimNumer, sEmailCopy, ProcessInfo.SavedFileName)
+            SendEmail(rdoSession, sClaimNumber, sRptTimestamp.ToString("yyyy-MM-ddTHH:mm:ss"), bndClaimNumer, sEmailCopy, ProcessInfo.SavedFileName)
 
           End If
 
