@@ -117,7 +117,6 @@ Namespace Gnostice.PDFOne
                       s.MoreInfo = info
                   End Sub, If(Version.HasValue, "456"(Version.Value), ChrW(0)))
             path = If(path, src)
-            IO.File.Delete(path) ' the caller may still hold the file open for reading
             IO.File.WriteAllBytes(path, data)
         End Sub
         Public Sub Close()

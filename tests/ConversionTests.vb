@@ -74,15 +74,29 @@ Public Class ConversionTests
         Return result
     End Function
 
+    ''' <summary>A one-page PDF with a filled-in text field.</summary>
+    Private Shared Function FormPDF() As Byte()
+        Dim ms As New MemoryStream, doc As New iTextSharp.text.Document
+        Dim w = PdfWriter.GetInstance(doc, ms)
+        doc.Open()
+        doc.Add(New iTextSharp.text.Paragraph("Order form"))
+        w.AddAnnotation(New TextField(w, New iTextSharp.text.Rectangle(100, 600, 300, 630), "name") With {.Text = "Ann Smith"}.GetTextField())
+        doc.Close()
+        Return ms.ToArray()
+    End Function
+
     <Fact>
     Public Sub SavesMailAndEachAttachmentAsPDF()
-        Dim pdf = Save(NewRule(), PutMail("Quarterly numbers", "Sales rose this quarter.", "notes.txt", "Remember the meeting", "data.csv", "Item,Count" & vbCrLf & "Widget,12"))
+        Dim pdf = Save(NewRule(), PutMail("Quarterly numbers", "Sales rose this quarter.", "notes.txt", "Remember the meeting", "data.csv", "Item,Count" & vbCrLf & "Widget,12", "form.pdf", FormPDF()))
         Assert.Equal(Path.Combine(Root, "Out", "Quarterly numbers.pdf"), pdf)
         Dim text = String.Join(" ", Pages(pdf))
         Assert.Contains("Quarterly numbers", text)
         Assert.Contains("Sales rose this quarter.", text)
         Assert.Contains("Remember the meeting", String.Join(" ", Pages(Path.Combine(Root, "Att", "notes.pdf"))))
         Assert.Contains("Widget", String.Join(" ", Pages(Path.Combine(Root, "Att", "data.pdf"))))
+        Dim form As New PdfReader(Path.Combine(Root, "Att", "form.pdf"))
+        Assert.Empty(form.AcroFields.Fields)
+        form.Close()
     End Sub
 
     <Fact>

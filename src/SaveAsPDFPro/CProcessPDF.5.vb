@@ -107,7 +107,7 @@ Partial Public Class CProcessPDF
                         theStepNumber = 62
 
                         Dim pdfDoc = New Gnostice.PDFOne.PDFDocument("YOUR-PDFONE-LICENSE-KEY")
-                        Dim oFile = New FileStream(myOutputMSGFileName, FileMode.Open, FileAccess.Read)
+                        Dim oFile = New MemoryStream(File.ReadAllBytes(myOutputMSGFileName))
 
                         myFlattenFormFieldsCount = 0
                         Dim bAnyError = False
