@@ -730,6 +730,11 @@ PROC_ERR:
 
 PROC_ERR:
         CYSUtil.YSUtil_MsgBox("Error occurred. Process #" & ProcessInfo.ProcessNumber & "  Reason: " & Err.Description, MsgBoxResult.Ok, "SaveAsPDFPro.SaveXLSAsPDF")
+        ' Excel is quit and released here too, so no hidden instance is left running.
+        If myExcelApp IsNot Nothing Then myExcelApp.Quit()
+        CYSUtil.YSUtil_DestroyComObject(myWorkbook)
+        CYSUtil.YSUtil_DestroyComObject(myWorkbooks)
+        CYSUtil.YSUtil_DestroyComObject(myExcelApp)
 
     End Function
 
