@@ -416,6 +416,9 @@ ErrorHandler:
         LineNumber = 390
 
         mypdf.Save()
+        mypdf.Close()
+        mypdf.Dispose()
+        mypdf = Nothing
         LineNumber = 420
         My.Computer.FileSystem.CopyFile(myPDFEmailFilePath & "before.PDF", myPDFEmailFilePath & "Att.PDF", True)
         SaveAsPDFShared.GlobalShared.MyDeleteFile(myPDFEmailFilePath & "before.PDF")
