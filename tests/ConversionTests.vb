@@ -87,13 +87,17 @@ Public Class ConversionTests
 
     <Fact>
     Public Sub SavesMailAndEachAttachmentAsPDF()
-        Dim pdf = Save(NewRule(), PutMail("Quarterly numbers", "Sales rose this quarter.", "notes.txt", "Remember the meeting", "data.csv", "Item,Count" & vbCrLf & "Widget,12", "form.pdf", FormPDF()))
+        ' wide.csv: 27 headers and a blank one, a row of figures for an address, and a totals row without one.
+        Dim wide = "Email," & String.Join(",", Enumerable.Range(2, 26).Select(Function(c) "C" & c)) & "," & vbCrLf & "ann@example.com," & String.Join(",", Enumerable.Range(2, 27)) & vbCrLf &
+            "," & String.Join(",", Enumerable.Range(2, 27))
+        Dim pdf = Save(NewRule(), PutMail("Quarterly numbers", "Sales rose this quarter.", "notes.txt", "Remember the meeting", "data.csv", "Item,Count" & vbCrLf & "Widget,12", "form.pdf", FormPDF(), "wide.csv", wide))
         Assert.Equal(Path.Combine(Root, "Out", "Quarterly numbers.pdf"), pdf)
         Dim text = String.Join(" ", Pages(pdf))
         Assert.Contains("Quarterly numbers", text)
         Assert.Contains("Sales rose this quarter.", text)
         Assert.Contains("Remember the meeting", String.Join(" ", Pages(Path.Combine(Root, "Att", "notes.pdf"))))
         Assert.Contains("Widget", String.Join(" ", Pages(Path.Combine(Root, "Att", "data.pdf"))))
+        Assert.Equal({"A1:B2", "A1:AA2"}, Logged("SaveXLSAsPDF").Select(Function(l) l.Substring(l.LastIndexOf(" ") + 1)))
         Dim form As New PdfReader(Path.Combine(Root, "Att", "form.pdf"))
         Assert.Empty(form.AcroFields.Fields)
         form.Close()

@@ -81,8 +81,13 @@ Partial Public Class CProcessPDF
         Err.Clear()
 
         ' NumCol ends at the last non-empty header cell found walking right from the used-range
-        ' count. For NumCol = 3 this gives Chr(65 + 3) = "D".
-        Return Chr(Asc("A") + NumCol)
+        ' count. Columns count from 1, so NumCol = 3 gives "C" and NumCol = 28 gives "AB".
+        Dim ColumnLetters As String = ""
+        Do While NumCol > 0
+            ColumnLetters = Chr(Asc("A") + (NumCol - 1) Mod 26) & ColumnLetters
+            NumCol = (NumCol - 1) \ 26
+        Loop
+        Return ColumnLetters
 
     End Function
     ''' <summary>
@@ -108,9 +113,9 @@ Partial Public Class CProcessPDF
         'determine last column and set BlankCols equal to 0
         NumCol = myExcelWorkSheet.UsedRange.Columns.Count
         BlankCols = 0
-        'get number of blank columns at the end of the spreadsheet
+        'get number of blank header cells in the first row
         For j = 1 To NumCol
-            myCell = myExcelWorkSheet.Cells(1, NumCol)
+            myCell = myExcelWorkSheet.Cells(1, j)
             TheText = myCell.Text
 
             If TheText Is Nothing Then
@@ -129,10 +134,10 @@ Partial Public Class CProcessPDF
         End If
         myCell = myExcelWorkSheet.Cells(numRows, columnEmailAddressIndex)
         TheText = myCell.Text
-        ' If the email column at that row reads as Nothing, the row before is returned. On a read
+        ' If the email column at that row is empty, the row before is returned. On a read
         ' error, numRows is returned as it is.
         If Err.Number = 0 Then
-            If TheText Is Nothing Then
+            If TheText = "" Then
                 ExcelGetLastRow = numRows - 1
             Else
 
