@@ -135,12 +135,13 @@ Public Class ConversionTests
     <Fact>
     Public Sub UnreadableAttachmentIsKeptRawAndTheMailStillSaved()
         Dim broken As Byte() = Encoding.ASCII.GetBytes("this is not an image")
-        Dim pdf = Save(NewRule(), PutMail("Scan attached", "See the scan.", "scan.png", broken, "report.docx", broken))
+        Dim pdf = Save(NewRule(), PutMail("Scan attached", "See the scan.", "scan.png", broken, "report.docx", broken, "log.txt", "line one" & vbNullChar))
         Assert.Contains("See the scan.", String.Join(" ", Pages(pdf)))
         Assert.Equal(broken, File.ReadAllBytes(Path.Combine(Root, "Att", "scan.png")))
         Assert.False(File.Exists(Path.Combine(Root, "Att", "scan.pdf")))
         Assert.Equal(broken, File.ReadAllBytes(Path.Combine(Root, "Att", "report.docx")))
-        Assert.Single(Logged("SaveAsPDFPro.OpenWordDoc"))
+        Assert.Equal("line one" & vbNullChar, File.ReadAllText(Path.Combine(Root, "Att", "log.txt")))
+        Assert.Equal(2, Logged("SaveAsPDFPro.OpenWordDoc").Length)
     End Sub
 
     <Fact>

@@ -376,11 +376,11 @@ L0:
 
             ProcessInfo.ListOfAttachments.Add(tName)
         Else
-            'NOTHING NEEDED DOCUMENT COULD NOT BE OPENED.
+            'DOCUMENT COULD NOT BE OPENED: False keeps the file in its original format.
+            Return False
         End If
 
-        ' True is also returned when the document could not be opened. Return keeps success out of
-        ' the L0 handler.
+        ' Return keeps success out of the L0 handler.
         Return True
 L0:
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred. Process #" & ProcessInfo.ProcessNumber & "  Reason: " & Err.Description,
