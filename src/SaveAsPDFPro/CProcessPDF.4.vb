@@ -23,6 +23,7 @@ Partial Public Class CProcessPDF
         myPageSetup = myWordDoc.PageSetup
         myPageSetup.PaperSize = myPaperSize
         wsf = MSWord.WdSaveFormat.wdFormatPDF
+        Err.Clear()
         myWordDoc.SaveAs(FileName:=myPDFEmailFilePath, FileFormat:=wsf, AddToRecentFiles:=False)
         If Err.Number <> 0 Then
             Dim MsgLine As String
@@ -117,6 +118,7 @@ abnormalExit:
         ' nothing to close.
         If Not myPDFDoc1 Is Nothing Then
             myPDFDoc1.Close()
+            myPDFDoc1.Dispose()
         End If
         Return False
     End Function
