@@ -355,6 +355,10 @@ ErrorHandler:
         Return True
 ErrorHandler:
         CYSUtil.YSUtil_MsgBox("Error occurred at line " & LineNumber & " Process #" & ProcessInfo.ProcessNumber & " .  Reason: " & Err.Description, MsgBoxResult.Ok, "SaveAsPDFPro.SaveEmailWithAttachment")
+        If mypdf IsNot Nothing Then
+            mypdf.Close()
+            mypdf.Dispose()
+        End If
         Return ReturnValue
     End Function
 
@@ -425,6 +429,10 @@ ErrorHandler:
         Return True
 ErrorHandler:
         CYSUtil.YSUtil_MsgBox("Error occurred at line " & LineNumber & " Process #" & ProcessInfo.ProcessNumber & " .  Reason: " & Err.Description, MsgBoxResult.Ok, "SaveAsPDFPro.SaveEmailWithRawAttachment")
+        If mypdf IsNot Nothing Then
+            mypdf.Close()
+            mypdf.Dispose()
+        End If
         Return ReturnValue
     End Function
 
