@@ -105,9 +105,9 @@ Namespace SaveAsPDFPro
 
         LineOfError = 8
 
-        ' On success, any failure category an earlier attempt left on the email is cleared.
-        ' "Name;" is removed first so no empty entry stays behind, e.g. "Failed;Urgent" becomes
-        ' "Urgent".
+        ' On success, any failure category an earlier attempt left on the email is cleared: only the
+        ' entry equal to it is dropped, so "Failed;Urgent" and "Urgent;Failed" both become "Urgent"
+        ' and "Not Failed" stays.
         MarkEmailCategoryValue = ProcessInfo.Rule.ActionsCategoriesFailure
         ' "(none)" means no category was picked in the rule.
         If MarkEmailCategoryValue <> "(none)" Then
@@ -118,13 +118,7 @@ Namespace SaveAsPDFPro
             LineOfError = 12
             If tempCat.Contains(MarkEmailCategoryValue) Then
               LineOfError = 14
-              If tempCat.Contains(MarkEmailCategoryValue & ";") Then
-                LineOfError = 16
-                myRDOEmail.Categories = tempCat.Replace(MarkEmailCategoryValue & ";", "")
-              Else
-                LineOfError = 18
-                myRDOEmail.Categories = tempCat.Replace(MarkEmailCategoryValue, "")
-              End If
+              myRDOEmail.Categories = (";" & tempCat & ";").Replace(";" & MarkEmailCategoryValue & ";", ";").Trim(";"c)
             End If
           End If
         End If
@@ -571,7 +565,7 @@ PROC_ERR:
 #End Region
 
     Public ReadOnly IMG_KUBRICK As String = My.Application.Info.DirectoryPath & "\" & "PDFImage.jpg"
-    Public ReadOnly IMG_BOX As String = My.Application.Info.DirectoryPath & "PDFImage.jpg"
+    Public ReadOnly IMG_BOX As String = My.Application.Info.DirectoryPath & "\" & "PDFImage.jpg"
     Private ReadOnly KEYS() As String = {"Type", "File"}
   End Class
 
