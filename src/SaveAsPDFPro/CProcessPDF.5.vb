@@ -416,7 +416,6 @@ Partial Public Class CProcessPDF
 
                     Dim tempRDO = ProcessInfo.RdoSession.GetMessageFromMsgFile(myTempMSGFileName, False)
                     theStepNumber = 124
-                    GlobalShared.MyDeleteFile(myTempMSGFileName)
 
                     tempRDO.MessageClass = "IPM.Note"
 
@@ -434,6 +433,10 @@ Partial Public Class CProcessPDF
                     theStepNumber = 127
 
                     tempRDO.SaveAs(mySkip_ICS_VCS, rdoSaveAsType.olMSG)
+                    ' Released first, so the temporary message file is no longer held open when it is deleted.
+                    CYSUtil.YSUtil_DestroyComObject(tempRDO)
+                    tempRDO = Nothing
+                    GlobalShared.MyDeleteFile(myTempMSGFileName)
 
                     theStepNumber = 128
                     If myTreatAttachmentRedundant Then
