@@ -527,11 +527,19 @@ L0:
 L0:
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred. Process #" & ProcessInfo.ProcessNumber & "  Reason: " & Err.Description,
                MsgBoxResult.Ok, "SaveAsPDFPro.SaveZIPAsPDF")
+        ' An error while extracting leaves the zip open: close it and delete what was extracted.
+        If pdfFile IsNot Nothing Then
+            pdfFile.Close()
+            For Each tLength In ListOfConvertedFiles
+                MyDeleteFile(tLength)
+            Next
+        End If
 
     End Function
 
     Public Function ConvertToJPeg(ByVal FilePath As String) As String
         Dim tName As String
+        Dim pix As Leptonica.Pix = Nothing
 
         Try
             tName = ElnetoShared.CYSUtil.YSUtil_GetTempFileNameGUID("TEMP")
@@ -539,7 +547,7 @@ L0:
 
             ' Any format Leptonica can read is rewritten as JPEG. On failure the error is shown
             ' and an empty string is returned.
-            Dim pix As Leptonica.Pix = Leptonica.Pix.Read(FilePath)
+            pix = Leptonica.Pix.Read(FilePath)
             Dim format As Leptonica.ImageFileFormatTypes = Leptonica.Pix1.pixGetInputFormat(pix)
             'The value 2 is an enumeration for a jpeg file
             Leptonica.WriteFile.pixWrite(tName, pix,
@@ -550,6 +558,7 @@ L0:
         Catch ex As Exception
             ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred. Process #" & ProcessInfo.ProcessNumber & "  Reason: " & ex.Message,
                           MsgBoxResult.Ok, "SaveAsPDFPro.ConvertToJPeg")
+            If pix IsNot Nothing Then pix.Dispose()
 
             Return ""
         End Try
