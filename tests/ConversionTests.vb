@@ -13,9 +13,11 @@ Public Class ConversionTests
     Public Sub New()
         Dim app As New Microsoft.Office.Interop.Outlook.Application(Path.Combine(Root, "Store"))
         Session = New Redemption.RDOSession With {.MAPIOBJECT = app.GetNamespace("MAPI").MAPIOBJECT}
+        Environment.SetEnvironmentVariable("SAVEASPDF_APPDATA", Root)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("SAVEASPDF_APPDATA", Nothing)
         Directory.Delete(Root, True)
     End Sub
 
@@ -49,6 +51,11 @@ Public Class ConversionTests
         Return p.ProcessInfo.SavedFileName
     End Function
 
+    ''' <summary>The lines that source wrote to this test's Log.txt.</summary>
+    Private Function Logged(source As String) As String()
+        Return File.ReadAllLines(Path.Combine(Root, "Log.txt")).Where(Function(l) l.Contains(vbTab & source & vbTab)).ToArray()
+    End Function
+
     ''' <summary>The text shown on each page (Tj/TJ strings), one string a page.</summary>
     Private Shared Function Pages(pdf As String) As List(Of String)
         Dim r As New PdfReader(pdf), result As New List(Of String)
@@ -67,15 +74,33 @@ Public Class ConversionTests
         Return result
     End Function
 
+    ''' <summary>A one-page PDF with a filled-in text field.</summary>
+    Private Shared Function FormPDF() As Byte()
+        Dim ms As New MemoryStream, doc As New iTextSharp.text.Document
+        Dim w = PdfWriter.GetInstance(doc, ms)
+        doc.Open()
+        doc.Add(New iTextSharp.text.Paragraph("Order form"))
+        w.AddAnnotation(New TextField(w, New iTextSharp.text.Rectangle(100, 600, 300, 630), "name") With {.Text = "Ann Smith"}.GetTextField())
+        doc.Close()
+        Return ms.ToArray()
+    End Function
+
     <Fact>
     Public Sub SavesMailAndEachAttachmentAsPDF()
-        Dim pdf = Save(NewRule(), PutMail("Quarterly numbers", "Sales rose this quarter.", "notes.txt", "Remember the meeting", "data.csv", "Item,Count" & vbCrLf & "Widget,12"))
+        ' wide.csv: 27 headers and a blank one, a row of figures for an address, and a totals row without one.
+        Dim wide = "Email," & String.Join(",", Enumerable.Range(2, 26).Select(Function(c) "C" & c)) & "," & vbCrLf & "ann@example.com," & String.Join(",", Enumerable.Range(2, 27)) & vbCrLf &
+            "," & String.Join(",", Enumerable.Range(2, 27))
+        Dim pdf = Save(NewRule(), PutMail("Quarterly numbers", "Sales rose this quarter.", "notes.txt", "Remember the meeting", "data.csv", "Item,Count" & vbCrLf & "Widget,12", "form.pdf", FormPDF(), "wide.csv", wide))
         Assert.Equal(Path.Combine(Root, "Out", "Quarterly numbers.pdf"), pdf)
         Dim text = String.Join(" ", Pages(pdf))
         Assert.Contains("Quarterly numbers", text)
         Assert.Contains("Sales rose this quarter.", text)
         Assert.Contains("Remember the meeting", String.Join(" ", Pages(Path.Combine(Root, "Att", "notes.pdf"))))
         Assert.Contains("Widget", String.Join(" ", Pages(Path.Combine(Root, "Att", "data.pdf"))))
+        Assert.Equal({"A1:B2", "A1:AA2"}, Logged("SaveXLSAsPDF").Select(Function(l) l.Substring(l.LastIndexOf(" ") + 1)))
+        Dim form As New PdfReader(Path.Combine(Root, "Att", "form.pdf"))
+        Assert.Empty(form.AcroFields.Fields)
+        form.Close()
     End Sub
 
     <Fact>
@@ -110,10 +135,13 @@ Public Class ConversionTests
     <Fact>
     Public Sub UnreadableAttachmentIsKeptRawAndTheMailStillSaved()
         Dim broken As Byte() = Encoding.ASCII.GetBytes("this is not an image")
-        Dim pdf = Save(NewRule(), PutMail("Scan attached", "See the scan.", "scan.png", broken))
+        Dim pdf = Save(NewRule(), PutMail("Scan attached", "See the scan.", "scan.png", broken, "report.docx", broken, "log.txt", "line one" & vbNullChar))
         Assert.Contains("See the scan.", String.Join(" ", Pages(pdf)))
         Assert.Equal(broken, File.ReadAllBytes(Path.Combine(Root, "Att", "scan.png")))
         Assert.False(File.Exists(Path.Combine(Root, "Att", "scan.pdf")))
+        Assert.Equal(broken, File.ReadAllBytes(Path.Combine(Root, "Att", "report.docx")))
+        Assert.Equal("line one" & vbNullChar, File.ReadAllText(Path.Combine(Root, "Att", "log.txt")))
+        Assert.Equal(2, Logged("SaveAsPDFPro.OpenWordDoc").Length)
     End Sub
 
     <Fact>

@@ -107,7 +107,7 @@ Partial Public Class CProcessPDF
                         theStepNumber = 62
 
                         Dim pdfDoc = New Gnostice.PDFOne.PDFDocument("YOUR-PDFONE-LICENSE-KEY")
-                        Dim oFile = New FileStream(myOutputMSGFileName, FileMode.Open, FileAccess.Read)
+                        Dim oFile = New MemoryStream(File.ReadAllBytes(myOutputMSGFileName))
 
                         myFlattenFormFieldsCount = 0
                         Dim bAnyError = False
@@ -416,7 +416,6 @@ Partial Public Class CProcessPDF
 
                     Dim tempRDO = ProcessInfo.RdoSession.GetMessageFromMsgFile(myTempMSGFileName, False)
                     theStepNumber = 124
-                    GlobalShared.MyDeleteFile(myTempMSGFileName)
 
                     tempRDO.MessageClass = "IPM.Note"
 
@@ -434,6 +433,10 @@ Partial Public Class CProcessPDF
                     theStepNumber = 127
 
                     tempRDO.SaveAs(mySkip_ICS_VCS, rdoSaveAsType.olMSG)
+                    ' Released first, so the temporary message file is no longer held open when it is deleted.
+                    CYSUtil.YSUtil_DestroyComObject(tempRDO)
+                    tempRDO = Nothing
+                    GlobalShared.MyDeleteFile(myTempMSGFileName)
 
                     theStepNumber = 128
                     If myTreatAttachmentRedundant Then
@@ -730,6 +733,11 @@ PROC_ERR:
 
 PROC_ERR:
         CYSUtil.YSUtil_MsgBox("Error occurred. Process #" & ProcessInfo.ProcessNumber & "  Reason: " & Err.Description, MsgBoxResult.Ok, "SaveAsPDFPro.SaveXLSAsPDF")
+        ' Excel is quit and released here too, so no hidden instance is left running.
+        If myExcelApp IsNot Nothing Then myExcelApp.Quit()
+        CYSUtil.YSUtil_DestroyComObject(myWorkbook)
+        CYSUtil.YSUtil_DestroyComObject(myWorkbooks)
+        CYSUtil.YSUtil_DestroyComObject(myExcelApp)
 
     End Function
 

@@ -81,8 +81,13 @@ Partial Public Class CProcessPDF
         Err.Clear()
 
         ' NumCol ends at the last non-empty header cell found walking right from the used-range
-        ' count. For NumCol = 3 this gives Chr(65 + 3) = "D".
-        Return Chr(Asc("A") + NumCol)
+        ' count. Columns count from 1, so NumCol = 3 gives "C" and NumCol = 28 gives "AB".
+        Dim ColumnLetters As String = ""
+        Do While NumCol > 0
+            ColumnLetters = Chr(Asc("A") + (NumCol - 1) Mod 26) & ColumnLetters
+            NumCol = (NumCol - 1) \ 26
+        Loop
+        Return ColumnLetters
 
     End Function
     ''' <summary>
@@ -108,9 +113,9 @@ Partial Public Class CProcessPDF
         'determine last column and set BlankCols equal to 0
         NumCol = myExcelWorkSheet.UsedRange.Columns.Count
         BlankCols = 0
-        'get number of blank columns at the end of the spreadsheet
+        'get number of blank header cells in the first row
         For j = 1 To NumCol
-            myCell = myExcelWorkSheet.Cells(1, NumCol)
+            myCell = myExcelWorkSheet.Cells(1, j)
             TheText = myCell.Text
 
             If TheText Is Nothing Then
@@ -129,10 +134,10 @@ Partial Public Class CProcessPDF
         End If
         myCell = myExcelWorkSheet.Cells(numRows, columnEmailAddressIndex)
         TheText = myCell.Text
-        ' If the email column at that row reads as Nothing, the row before is returned. On a read
+        ' If the email column at that row is empty, the row before is returned. On a read
         ' error, numRows is returned as it is.
         If Err.Number = 0 Then
-            If TheText Is Nothing Then
+            If TheText = "" Then
                 ExcelGetLastRow = numRows - 1
             Else
 
@@ -371,11 +376,11 @@ L0:
 
             ProcessInfo.ListOfAttachments.Add(tName)
         Else
-            'NOTHING NEEDED DOCUMENT COULD NOT BE OPENED.
+            'DOCUMENT COULD NOT BE OPENED: False keeps the file in its original format.
+            Return False
         End If
 
-        ' True is also returned when the document could not be opened. Return keeps success out of
-        ' the L0 handler.
+        ' Return keeps success out of the L0 handler.
         Return True
 L0:
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred. Process #" & ProcessInfo.ProcessNumber & "  Reason: " & Err.Description,
@@ -522,11 +527,19 @@ L0:
 L0:
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred. Process #" & ProcessInfo.ProcessNumber & "  Reason: " & Err.Description,
                MsgBoxResult.Ok, "SaveAsPDFPro.SaveZIPAsPDF")
+        ' An error while extracting leaves the zip open: close it and delete what was extracted.
+        If pdfFile IsNot Nothing Then
+            pdfFile.Close()
+            For Each tLength In ListOfConvertedFiles
+                MyDeleteFile(tLength)
+            Next
+        End If
 
     End Function
 
     Public Function ConvertToJPeg(ByVal FilePath As String) As String
         Dim tName As String
+        Dim pix As Leptonica.Pix = Nothing
 
         Try
             tName = ElnetoShared.CYSUtil.YSUtil_GetTempFileNameGUID("TEMP")
@@ -534,7 +547,7 @@ L0:
 
             ' Any format Leptonica can read is rewritten as JPEG. On failure the error is shown
             ' and an empty string is returned.
-            Dim pix As Leptonica.Pix = Leptonica.Pix.Read(FilePath)
+            pix = Leptonica.Pix.Read(FilePath)
             Dim format As Leptonica.ImageFileFormatTypes = Leptonica.Pix1.pixGetInputFormat(pix)
             'The value 2 is an enumeration for a jpeg file
             Leptonica.WriteFile.pixWrite(tName, pix,
@@ -545,6 +558,7 @@ L0:
         Catch ex As Exception
             ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred. Process #" & ProcessInfo.ProcessNumber & "  Reason: " & ex.Message,
                           MsgBoxResult.Ok, "SaveAsPDFPro.ConvertToJPeg")
+            If pix IsNot Nothing Then pix.Dispose()
 
             Return ""
         End Try
