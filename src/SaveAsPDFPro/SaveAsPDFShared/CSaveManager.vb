@@ -1406,7 +1406,7 @@ L60:
 L62:
                         errorLine = 62
                         Dim myPDFAttachment As New Gnostice.PDFOne.PDFDocument("YOUR-GNOSTICE-PDFONE-LICENSE-KEY")
-                        Dim myFileStreamPDFAttachment As New System.IO.FileStream(mypptFileName, IO.FileMode.Open, IO.FileAccess.Read)
+                        Dim myFileStreamPDFAttachment As New System.IO.MemoryStream(System.IO.File.ReadAllBytes(mypptFileName))
                         Dim myFormFieldsCountPDFAttachment As Integer
                         Dim numImagesInPDF As Integer = 0
                         Dim loadPDFAttachmentFailed As Boolean = False

@@ -961,6 +961,9 @@ exception:
         lastLineNumber = 16
         newString = myRDOEmail.ConversationTopic
         newString = YSUtil_MakeValidFileName(newString)
+        If newString.Length > MaxLength Then
+          newString = newString.Substring(0, MaxLength - 1)
+        End If
 
         WriteToLog("FoldersFromData", "Conversation Topic: " & newString)
         RenameKeywords = Replace(RenameKeywords, "<conversation topic>", newString, 1, , vbTextCompare)
