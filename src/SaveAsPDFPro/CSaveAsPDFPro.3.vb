@@ -357,11 +357,7 @@ L0:
                     ' When the user cancels the dialog, the whole run stops. This cleanup must
                     ' match the normal ending: wait for the items already queued, release the
                     ' processors, close the progress form, clear the busy flag and send Ready.
-                    While _CProcessPDFBusy(1) Or _CProcessPDFBusy(2) Or _CProcessPDFBusy(3) Or _CProcessPDFBusy(4) Or _CProcessPDFBusy(5) Or _CProcessPDFBusy(6) Or _CProcessPDFBusy(7) Or _CProcessPDFBusy(8) Or _CProcessPDFBusy(9) Or _CProcessPDFBusy(10)
-                        System.Windows.Forms.Application.DoEvents()
-                        Thread.Sleep(100)
-                    End While
-                    DisposeCProcessPDF()
+                    WaitAndDisposeCProcessPDF()
                     Rule = Nothing
                     objFolder = Nothing
                     olExplorer = Nothing
@@ -389,11 +385,7 @@ L0:
                         oRules.Save("")
                     End If
                 Else
-                    While _CProcessPDFBusy(1) Or _CProcessPDFBusy(2) Or _CProcessPDFBusy(3) Or _CProcessPDFBusy(4) Or _CProcessPDFBusy(5) Or _CProcessPDFBusy(6) Or _CProcessPDFBusy(7) Or _CProcessPDFBusy(8) Or _CProcessPDFBusy(9) Or _CProcessPDFBusy(10)
-                        System.Windows.Forms.Application.DoEvents()
-                        Thread.Sleep(100)
-                    End While
-                    DisposeCProcessPDF()
+                    WaitAndDisposeCProcessPDF()
                     Rule = Nothing
                     objFolder = Nothing
                     olExplorer = Nothing
@@ -423,11 +415,7 @@ L0:
                         oRules.Save("")
                     End If
                 Else
-                    While _CProcessPDFBusy(1) Or _CProcessPDFBusy(2) Or _CProcessPDFBusy(3) Or _CProcessPDFBusy(4) Or _CProcessPDFBusy(5) Or _CProcessPDFBusy(6) Or _CProcessPDFBusy(7) Or _CProcessPDFBusy(8) Or _CProcessPDFBusy(9) Or _CProcessPDFBusy(10)
-                        System.Windows.Forms.Application.DoEvents()
-                        Thread.Sleep(100)
-                    End While
-                    DisposeCProcessPDF()
+                    WaitAndDisposeCProcessPDF()
                     Rule = Nothing
                     objFolder = Nothing
                     olExplorer = Nothing

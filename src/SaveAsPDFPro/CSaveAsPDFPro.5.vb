@@ -257,6 +257,18 @@ L0:
     End Function
 
     ''' <summary>
+    ''' Waits until conversion slots 1 to 10 are all idle, keeping messages pumping, then releases
+    ''' the processors. A run that stops early uses it to end like a finished one.
+    ''' </summary>
+    Private Sub WaitAndDisposeCProcessPDF()
+        While _CProcessPDFBusy(1) Or _CProcessPDFBusy(2) Or _CProcessPDFBusy(3) Or _CProcessPDFBusy(4) Or _CProcessPDFBusy(5) Or _CProcessPDFBusy(6) Or _CProcessPDFBusy(7) Or _CProcessPDFBusy(8) Or _CProcessPDFBusy(9) Or _CProcessPDFBusy(10)
+            System.Windows.Forms.Application.DoEvents()
+            Thread.Sleep(100)
+        End While
+        DisposeCProcessPDF()
+    End Sub
+
+    ''' <summary>
     ''' Blocks the caller until a worker slot is free, then starts that slot's thread and returns
     ''' True. DoEvents keeps Outlook's window responsive while it waits, but it also lets other
     ''' events run inside this call.
