@@ -73,7 +73,7 @@ Namespace SaveAsPDFPro
         Return False
       End If
 
-      Dim PDFProgramPath As String
+      Dim PDFFilePath As String
       Dim MarkEmailReadValue As Integer
       Dim MarkEmailCategoryValue As String
       Dim CurrentCategories As Outlook.Categories
@@ -87,15 +87,15 @@ Namespace SaveAsPDFPro
 
       Dim CreateAFileSuccessful As Boolean = False
 
-      PDFProgramPath = SaveEmailAsPDF(myRDOEmail)
-      ProcessInfo.SavedFileName = PDFProgramPath
+      PDFFilePath = SaveEmailAsPDF(myRDOEmail)
+      ProcessInfo.SavedFileName = PDFFilePath
 
-      WriteToLog(PROC_NAME, String.Concat("Process #", CStr(ProcessInfo.ProcessNumber), " Successfully saved: ", PDFProgramPath))
+      WriteToLog(PROC_NAME, String.Concat("Process #", CStr(ProcessInfo.ProcessNumber), " Successfully saved: ", PDFFilePath))
 
 
       ' An empty path from SaveEmailAsPDF is the failure signal. Every success action below
       ' depends on a non-empty path.
-      If PDFProgramPath <> "" Then
+      If PDFFilePath <> "" Then
         LineOfError = 6
         CreateAFileSuccessful = True
 
@@ -129,9 +129,9 @@ Namespace SaveAsPDFPro
           Dim RuleBook As String = String.Empty
           Dim sRptTimestamp As Date
           Dim sClaimNumber As String = String.Empty
-          Dim bndClaimNumer As String = String.Empty
+          Dim serviceMessage As String = String.Empty
           Dim xmlSent As String = String.Empty
-          Dim bndClaimNumerServer As String = String.Empty
+          Dim serverClaimNumber As String = String.Empty
 
           sRptTimestamp = myRDOEmail.ReceivedTime.ToString
 
@@ -144,17 +144,17 @@ Namespace SaveAsPDFPro
           sClaimNumber = CaptureMyReportNumber.Value
           WriteToLog("SaveToPDF", "Regex Claim Result: " + sClaimNumber)
 
-          DoSendSoapXML(sRptTimestamp.ToString("yyyy-MM-ddTHH:mm:ss"), sClaimNumber, bndClaimNumer, bndClaimNumerServer)
+          DoSendSoapXML(sRptTimestamp.ToString("yyyy-MM-ddTHH:mm:ss"), sClaimNumber, serviceMessage, serverClaimNumber)
 
-          ' A copy is forwarded only when the service sent back a message in bndClaimNumer or its
+          ' A copy is forwarded only when the service sent back a message in serviceMessage or its
           ' claim number differs from the one in the subject. With no claim in the subject and an
           ' empty server reply, nothing is sent.
-          If (bndClaimNumer.Length <> 0) Or (sClaimNumber <> bndClaimNumerServer) Then
+          If (serviceMessage.Length <> 0) Or (sClaimNumber <> serverClaimNumber) Then
 
             ' When only the number mismatch triggered forwarding, a reason text holding both
             ' numbers is built, so the forwarded mail always says why it was sent.
-            If bndClaimNumer.Length = 0 Then
-              bndClaimNumer = "Claim Number = " & sClaimNumber & " Claim Number Server Return = " & bndClaimNumerServer
+            If serviceMessage.Length = 0 Then
+              serviceMessage = "Claim Number = " & sClaimNumber & " Claim Number Server Return = " & serverClaimNumber
             End If
 
 
@@ -183,7 +183,7 @@ Namespace SaveAsPDFPro
               Thread.Sleep(200)
             End While
 
-            SendEmail(rdoSession, sClaimNumber, sRptTimestamp.ToString("yyyy-MM-ddTHH:mm:ss"), bndClaimNumer, sEmailCopy, ProcessInfo.SavedFileName)
+            SendEmail(rdoSession, sClaimNumber, sRptTimestamp.ToString("yyyy-MM-ddTHH:mm:ss"), serviceMessage, sEmailCopy, ProcessInfo.SavedFileName)
 
           End If
 
@@ -239,9 +239,9 @@ Namespace SaveAsPDFPro
 
           If ProcessInfo.Engine IsNot Nothing Then
 
-            WriteToLog("CRule.SaveToPDF", String.Concat("Process #", CStr(ProcessInfo.ProcessNumber), " Printing: ", PDFProgramPath))
+            WriteToLog("CRule.SaveToPDF", String.Concat("Process #", CStr(ProcessInfo.ProcessNumber), " Printing: ", PDFFilePath))
             ' The message format is "Print:<path>; UsingRule:<rule>".
-            ProcessInfo.Engine.YSSendMessageToModule("AutoPrintPro", String.Concat("Print:", PDFProgramPath, "; UsingRule:", ProcessInfo.Rule.ActionsAutoPrintProRule))
+            ProcessInfo.Engine.YSSendMessageToModule("AutoPrintPro", String.Concat("Print:", PDFFilePath, "; UsingRule:", ProcessInfo.Rule.ActionsAutoPrintProRule))
 
             ' Each queued attachment is sent to AutoPrintPro after the PDF itself, using the same
             ' print rule.
@@ -262,9 +262,9 @@ Namespace SaveAsPDFPro
           If ProcessInfo.Rule.ActionsExecuteCustomWanted Then
             ' A custom program gets the PDF path as its argument. The built-in action gets the
             ' path first, followed by the configured folder and command.
-            ExecuteProgram(ProcessInfo.Rule.ActionsExecuteCustom, PDFProgramPath, String.Empty)
+            ExecuteProgram(ProcessInfo.Rule.ActionsExecuteCustom, PDFFilePath, String.Empty)
           Else
-            ExecuteProgram(PDFProgramPath, ProcessInfo.Rule.ActionsExecuteBuiltInFolder, ProcessInfo.Rule.ActionsExecuteBuiltInCommand)
+            ExecuteProgram(PDFFilePath, ProcessInfo.Rule.ActionsExecuteBuiltInFolder, ProcessInfo.Rule.ActionsExecuteBuiltInCommand)
           End If
         End If
 

@@ -20,17 +20,17 @@ Partial Public Class CSaveAsPDFPro
 
 #End Region
     Private Function CreateFolderTest(ByVal monitoredFolder As SaveAsPDFShared.COutlookFolder) As Boolean
-        ' A failed lookup by EntryId alone leaves m_rdoFolder as Nothing instead of jumping to L0.
+        ' A failed lookup by EntryId alone leaves rdoFolder as Nothing instead of jumping to L0.
         ' The next lookup then tries again with the StoreId.
         On Error Resume Next
         CreateFolderTest = False
-        Dim m_rdoFolder As Redemption.RDOFolder = GlobalShared.m_rdoSession.GetFolderFromID(monitoredFolder.EntryId)
+        Dim rdoFolder As Redemption.RDOFolder = GlobalShared.m_rdoSession.GetFolderFromID(monitoredFolder.EntryId)
         Err.Clear()
         On Error GoTo L0
-        If m_rdoFolder Is Nothing Then
+        If rdoFolder Is Nothing Then
             ' An error here goes to L0, which shows the folder details and returns False.
-            m_rdoFolder = GlobalShared.m_rdoSession.GetFolderFromID(monitoredFolder.EntryId, monitoredFolder.StoreId)
-            If m_rdoFolder Is Nothing Then
+            rdoFolder = GlobalShared.m_rdoSession.GetFolderFromID(monitoredFolder.EntryId, monitoredFolder.StoreId)
+            If rdoFolder Is Nothing Then
                 WriteToLog("CreateFolderTest", "Failed to create folder " & monitoredFolder.FullPathName)
             Else
                 WriteToLog("CreateFolderTest", "Successfully created folder " & monitoredFolder.FullPathName)
@@ -41,7 +41,7 @@ Partial Public Class CSaveAsPDFPro
             Return True
         End If
 
-        m_rdoFolder = Nothing
+        rdoFolder = Nothing
         Exit Function
 L0:
         Dim Message As String
@@ -571,23 +571,23 @@ L0:
 
         If GlobalShared._TotalPDFErrorCount = 0 Then
             If bExceptionSuppressSuccessWanted = False Then
-                Dim monetaryPlace As CheckState = CheckState.Unchecked
+                Dim successCheckState As CheckState = CheckState.Unchecked
                 Dim appIcon As New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico")
-                InfoBox.InformationBox.Show("Successfully saved " & GlobalShared._TotalPDFCount & " emails with " & GlobalShared._TotalPDFErrorCount & " errors", monetaryPlace, m_friendlyName, appIcon, InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                InfoBox.InformationBox.Show("Successfully saved " & GlobalShared._TotalPDFCount & " emails with " & GlobalShared._TotalPDFErrorCount & " errors", successCheckState, m_friendlyName, appIcon, InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
                 appIcon.Dispose()
                 ' A checked box stops this summary from showing on later runs.
-                If monetaryPlace = CheckState.Checked Then
+                If successCheckState = CheckState.Checked Then
                     SaveSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressSuccessWanted", "True")
                     bExceptionSuppressSuccessWanted = True
                 End If
             End If
         Else
             If bExceptionSuppressWarningsWanted = False Then
-                Dim monetaryPlace As CheckState = CheckState.Indeterminate
+                Dim failedCheckState As CheckState = CheckState.Indeterminate
                 Dim appIcon As New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico")
-                InfoBox.InformationBox.Show("Failed to save email count " & GlobalShared._TotalPDFErrorCount & " of " & GlobalShared._TotalPDFCount & " emails", monetaryPlace, m_friendlyName, appIcon, InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                InfoBox.InformationBox.Show("Failed to save email count " & GlobalShared._TotalPDFErrorCount & " of " & GlobalShared._TotalPDFCount & " emails", failedCheckState, m_friendlyName, appIcon, InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
                 appIcon.Dispose()
-                If monetaryPlace = CheckState.Checked Then
+                If failedCheckState = CheckState.Checked Then
                     SaveSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressWarningsWanted", "True")
                     bExceptionSuppressWarningsWanted = True
                 End If

@@ -308,14 +308,14 @@ Err_:
                         ' implicitly to Boolean.
                         Dim exceptionSuppressWarningsWanted As Boolean = GetSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressWarningsWanted", "False")
                         Dim exceptionSuppressSuccessWanted As Boolean = GetSetting(YSUtil_GetAppTitle(), m_section, "ExceptionSuppressSuccessWanted", "False")
-                        Dim lsfp As String = GetSetting(YSUtil_GetAppTitle(), m_section, "LastSavedFilePath", "")
+                        Dim lastSavedFilePath As String = GetSetting(YSUtil_GetAppTitle(), m_section, "LastSavedFilePath", "")
                         If _ErrorText = String.Empty Then
                             If Not exceptionSuppressSuccessWanted Then
                                 Dim LocalCheckState As CheckState = CheckState.Unchecked
                                 Dim appIcon As New Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico")
                                 ' Checking the box saves a setting that suppresses this notice
                                 ' from then on.
-                                InformationBox.Show("Successfully saved email to '" & lsfp & "'",
+                                InformationBox.Show("Successfully saved email to '" & lastSavedFilePath & "'",
                                                 LocalCheckState,
                                                 m_friendlyName,
                                                 appIcon,
@@ -326,12 +326,12 @@ Err_:
                                     exceptionSuppressSuccessWanted = True
                                 End If
                             End If
-                            WriteToLog("YSButtonAction", "Successfully saved email to '" & lsfp & "'")
+                            WriteToLog("YSButtonAction", "Successfully saved email to '" & lastSavedFilePath & "'")
                         Else
                             If Not exceptionSuppressWarningsWanted Then
                                 Dim failedCheckState As CheckState = CheckState.Indeterminate
                                 Dim appIcon As New System.Drawing.Icon(My.Application.Info.DirectoryPath + "\Images\ElnetoSoftware.ico")
-                                InformationBox.Show("Failed to save email to " & lsfp,
+                                InformationBox.Show("Failed to save email to " & lastSavedFilePath,
                                                 failedCheckState,
                                                 m_friendlyName,
                                                 appIcon,
@@ -342,7 +342,7 @@ Err_:
                                     exceptionSuppressWarningsWanted = True
                                 End If
                             End If
-                            WriteToLog("YSButtonAction", "Failed to save email to '" & lsfp & "'")
+                            WriteToLog("YSButtonAction", "Failed to save email to '" & lastSavedFilePath & "'")
                         End If
                     End If
                 Else
@@ -533,9 +533,9 @@ Err_:
             If ex.Message.Contains("The specified path, file name, or both are too long.") Then
                 MessageBox.Show("The specified path, file name, or both are too long. PDF not saved.", "File Path and Name Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
-            Dim myDrivel As String
-            myDrivel = "Error occurred.  Reason: " + Err.Description
-            YSUtil_MsgBox(myDrivel, , "SaveAsPDFPro.SaveAsPrompt")
+            Dim myMsg As String
+            myMsg = "Error occurred.  Reason: " + Err.Description
+            YSUtil_MsgBox(myMsg, , "SaveAsPDFPro.SaveAsPrompt")
         End Try
     End Function
 #End Region
