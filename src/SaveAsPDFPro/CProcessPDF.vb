@@ -221,12 +221,12 @@ Namespace SaveAsPDFPro
 
         ' 0 marks the email read and 1 marks it unread. Any other value leaves the read state
         ' unchanged. Save persists the flag.
-        If ProcessInfo.Rule.ActionsPostProcessEmail = 0 Then
+        If ProcessInfo.Rule.ActionsPostProcessEmail = m_optPostProcessing_read Then
           LineOfError = 30
           WriteToLog("CRule.SaveToPDF", String.Concat("Process #", CStr(ProcessInfo.ProcessNumber), " Setting email to 'Read'"))
           myRDOEmail.UnRead = False
           myRDOEmail.Save()
-        ElseIf ProcessInfo.Rule.ActionsPostProcessEmail = 1 Then
+        ElseIf ProcessInfo.Rule.ActionsPostProcessEmail = m_optPostProcessing_unread Then
           LineOfError = 32
           WriteToLog("CRule.SaveToPDF", String.Concat("Process #", CStr(ProcessInfo.ProcessNumber), " Setting email to 'Unread'"))
           myRDOEmail.UnRead = True

@@ -76,8 +76,8 @@ L0:
         EnsureDefaultSettings()
 
         ' Button ids 1 and 3 are the ones YSButtonAction checks for.
-        m_engine.YSAddButtonExplorer(Me, 1, 0, m_friendlyName, False, explorer, "SaveAsPDFPro-Standard", "Save As PDF")
-        m_engine.YSAddButtonExplorer(Me, 3, 0, "Save As PDF Portfolio", False, explorer, "SaveAsPDFPro-CreatePDFPortfolio", "Save As PDF Portfolio")
+        m_engine.YSAddButtonExplorer(Me, m_explorerButton, 0, m_friendlyName, False, explorer, "SaveAsPDFPro-Standard", "Save As PDF")
+        m_engine.YSAddButtonExplorer(Me, m_explorerButtonPortfolio, 0, "Save As PDF Portfolio", False, explorer, "SaveAsPDFPro-CreatePDFPortfolio", "Save As PDF Portfolio")
 
 
         Dim oRules As New SaveAsPDFShared.CRules
@@ -212,7 +212,7 @@ L0:
         If OutlookTypeName(objItem) = "MailItem" Or OutlookTypeName(objItem) = "MeetingItem" Then
             If objItem.Sent = True Then
                 iCount = 6
-                m_engine.YSAddButtonInspector(Me, 2, 0, m_friendlyName, False, inspector, m_section, m_friendlyName)
+                m_engine.YSAddButtonInspector(Me, m_inspectorButton, 0, m_friendlyName, False, inspector, m_section, m_friendlyName)
             End If
         End If
         iCount = 8
@@ -300,11 +300,11 @@ L0:
         ' Explorer buttons use ids 1 and 3. The inspector button uses id 2, which falls into Case
         ' Else and uses the Save As PDF toolbar rule.
         Select Case buttonId
-            Case 1 'Toolbar button for Save As PDF
+            Case m_explorerButton 'Toolbar button for Save As PDF
                 ' These strings must match the Tag values of the default rules created in
                 ' YSExplorerOpen.
                 Rule = oRules.LoadButtonRule("Save As PDF (toolbar button)")
-            Case 3 'Toolbar button for Save As PDF Portfolio
+            Case m_explorerButtonPortfolio 'Toolbar button for Save As PDF Portfolio
                 Rule = oRules.LoadButtonRule("Save As PDF Portfolio (toolbar button)")
             Case Else 'Toolbar button for Save As PDF
                 Rule = oRules.LoadButtonRule("Save As PDF (toolbar button)")

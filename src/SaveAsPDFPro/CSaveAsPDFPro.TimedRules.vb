@@ -134,7 +134,7 @@ ProcError:
                 ' from 11:03:00.5 to 11:08:00.5.
                 NowDate = NowDate.AddSeconds(-NowDate.Second)
                 StartWindowDate = NowDate
-                EndWindowDate = NowDate.AddMinutes(5)
+                EndWindowDate = NowDate.AddMinutes(m_timerIntervalDefault)
                 WriteToLog("m_TimedRuleTimer_TimerTick", "TrailingTimeWindow: " & StartWindowDate)
                 WriteToLog("m_TimedRuleTimer_TimerTick", "LeadingTimeWindow: " & EndWindowDate)
 
@@ -553,7 +553,7 @@ ProcError:
         End If
         ' 5 * 60 * 1000 = 300000 ms. The existing timer is reused, so only the interval and start
         ' are repeated.
-        m_TimedRuleTimer.Interval = 5 * 60 * 1000 ' 5 minutes
+        m_TimedRuleTimer.Interval = m_timerIntervalDefault * 60 * 1000 ' 5 minutes
         m_TimedRuleTimer.StartTimer()
         m_TimedRuleTimerRunning = True
         Return True

@@ -267,7 +267,7 @@ Public Class CRule
         m_actionsCategoriesSuccessful = ""
         m_actionsCategoryFailureWanted = False
         m_actionsCategoriesFailure = ""
-        m_actionsPostProcessEmail = 0
+        m_actionsPostProcessEmail = m_optPostProcessing_read
         m_actionsPrintWanted = False
         m_actionsAutoPrintProRule = ""
         m_actionsWatermarkFooterWanted = False
@@ -1650,13 +1650,13 @@ ErrorHandler:
 
         ' Exactly one post-processing phrase is added, chosen by the integer code. Codes other
         ' than 0, 1 and 2 add nothing.
-        If m_actionsPostProcessEmail = 0 Then
+        If m_actionsPostProcessEmail = m_optPostProcessing_read Then
             FileFormats = FileFormats & " and mark the email as read"
         Else
-            If m_actionsPostProcessEmail = 1 Then
+            If m_actionsPostProcessEmail = m_optPostProcessing_unread Then
                 FileFormats = FileFormats & " and mark the email as unread"
             Else
-                If m_actionsPostProcessEmail = 2 Then
+                If m_actionsPostProcessEmail = m_optPostProcessing_delete Then
                     FileFormats = FileFormats & " and delete the email"
                 End If
             End If
