@@ -150,7 +150,7 @@ Partial Public Class CProcessPDF
                             ' The image count is only logged and then set back to zero, so after
                             ' this block the count is always zero and the rasterising path below
                             ' runs only when the load failed.
-                            images = pdfDoc.GetPageElements("-", CType(29, Gnostice.PDFOne.PDFPageElementType))
+                            images = pdfDoc.GetPageElements("-", Gnostice.PDFOne.PDFPageElementType.Image)
                             myFlattenFormFieldsCount = images.Count
                             If myFlattenFormFieldsCount > 0 Then
                                 WriteToLog("SaveAttachmentsAsPDF", "Process #" & ProcessInfo.ProcessNumber & " Handling " & myFlattenFormFieldsCount & " images and attempting to process")

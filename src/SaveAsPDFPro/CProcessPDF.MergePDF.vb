@@ -46,7 +46,7 @@ Partial Public Class CProcessPDF
         WriteToLog("SignedOrEncrypted", "Process #" & ProcessInfo.ProcessNumber & " MessageClass: " & LocalMessageClass & "; Signed: " & ReturnValue)
         If CYSUtil.OutlookTypeName(olEmail) = "MailItem" Or CYSUtil.OutlookTypeName(olEmail) = "PostItem" Then
             If ReturnValue = False Then
-                Dim olAccess As Outlook.PropertyAccessor = CType(olEmail.PropertyAccessor, Outlook.PropertyAccessor)
+                Dim olAccess As Outlook.PropertyAccessor = olEmail.PropertyAccessor
                 Const PR_MESSAGE_FLAGS As String = "http://schemas.microsoft.com/mapi/proptag/0x6E010003"
 
 
@@ -157,15 +157,15 @@ ErrorHandler:
                 Dim converter As New DocumentConverter
                 LocalLineNumber = 10
                 Dim settings As New ConverterSettings()
-                settings.PageRange = CType(0, PageRange)
+                settings.PageRange = PageRange.All
                 LocalLineNumber = 12
                 Dim AppendWanted As Boolean = True
 
                 Dim encoderSettings As PDFEncoderSettings = New PDFEncoderSettings()
 
 
-                encoderSettings.PDFPortfolioSettings.PortfolioCreationMode = CType(0, PortfolioCreationMode)
-                Dim converterMode As ConversionMode = CType(0, ConversionMode)
+                encoderSettings.PDFPortfolioSettings.PortfolioCreationMode = PortfolioCreationMode.Never
+                Dim converterMode As ConversionMode = ConversionMode.ConvertToSingleFile
                 LocalLineNumber = 16
                 Dim ExtensionName As String = "pdf"
                 Dim myDirectoryName As String = IO.Path.GetDirectoryName(monolithicFileName)
@@ -204,7 +204,7 @@ ErrorHandler:
     Private Function FileContainsCommentedOutHeader(ByVal path As String) As Boolean
         Dim files As String = File.ReadAllText(path)
         Dim Commented As String = "<![endif]--><!--[if !mso]><!-->" & vbCrLf & "</head>" & vbCrLf
-        Return files.Contains((Commented))
+        Return files.Contains(Commented)
 
     End Function
 

@@ -82,7 +82,7 @@ Partial Public Class CSaveAsPDFPro
             '' Check if the item is encrypted or signed
             retIsItSignedOrEncrypted = IsItSignedOrEncrypted(olItem)
             '' The item could be encrypted or signed, get the outlook object inside the enveloped encrypted or signed message
-            myRMItem = CType(m_rdoSession.GetRDOObjectFromOutlookObject(olItem, retIsItSignedOrEncrypted), RDOMail)
+            myRMItem = m_rdoSession.GetRDOObjectFromOutlookObject(olItem, retIsItSignedOrEncrypted)
             If retIsItSignedOrEncrypted = True Then
                 ' Get the encrypted message
                 oStage = 14

@@ -286,7 +286,7 @@ ProcError:
 
                                 If ReturnBool Then
 
-                                    If (If(MyRule.PDFFileOptionsPromptBeforeFolderSaveWanted, 1, 0)) Then
+                                    If MyRule.PDFFileOptionsPromptBeforeFolderSaveWanted Then
                                         _FrmProgress.TopMost = False
                                         Dim Work As CProcessPDF.PassProccesStut
                                         Work = New CProcessPDF.PassProccesStut()
@@ -319,7 +319,7 @@ ProcError:
                                     End If
 
 
-                                    If (If(MyRule.PDFFileOptionsPromptBeforeFolderSaveAttachmentsWanted, 1, 0)) Then
+                                    If MyRule.PDFFileOptionsPromptBeforeFolderSaveAttachmentsWanted Then
                                         _FrmProgress.TopMost = False
                                         StartupFolder = MyRule.PDFFileOptionsSaveAttachmentsFolder
                                         SaveFolder = GlobalShared.FetchSaveAttachmentFolder(StartupFolder)
@@ -334,7 +334,7 @@ ProcError:
                                         End If
                                         _FrmProgress.TopMost = True
                                     End If
-                                    If (If(MyRule.PDFFileOptionsPromptBeforeFolderSavePortfolioWanted, 1, 0)) Then
+                                    If MyRule.PDFFileOptionsPromptBeforeFolderSavePortfolioWanted Then
                                         _FrmProgress.TopMost = False
                                         StartupFolder = MyRule.PortfolioSettingsPDFPortfolioFileName
 

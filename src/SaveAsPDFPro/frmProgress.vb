@@ -29,8 +29,8 @@ Form_Load_Error:
     End Sub
 
     Private Sub SetControlsWithLocalStrings()
-        Me.Text = YSUtil_GetHelpForControl(Me.m_langStrings, CStr(230))
-        lblProcessing.Text = YSUtil_GetHelpForControl(Me.m_langStrings, CStr(231))
+        Me.Text = YSUtil_GetHelpForControl(Me.m_langStrings, "230")
+        lblProcessing.Text = YSUtil_GetHelpForControl(Me.m_langStrings, "231")
     End Sub
 
     Private Sub Cancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Cancel.Click

@@ -958,7 +958,7 @@ PROC_ERR:
         If rulesTop.Item(0).Name = "FileVersion" Then
             GetXMLFileVersion = CType(rulesTop.Item(0).ChildNodes(0).InnerText, Double)
         Else
-            GetXMLFileVersion = CType(0, Double)
+            GetXMLFileVersion = 0
         End If
 
         rulesNode = Nothing
