@@ -48,14 +48,14 @@ Partial Public Class CProcessPDF
 
         Dim myDisplayName As String
 
-        Dim mySkip_ICS_VCS As String
+        Dim myCalendarFileName As String
 
-        Dim myFlattenFormFieldsCount As Integer
+        Dim myImagesCount As Integer
 
         Dim myTempPUBFullPath As String
         ' When the rule always wants native attachments, every branch lists the saved file as
         ' failed without converting it, so each attachment is kept in its original format.
-        Dim myTreatAttachmentRedundant As Boolean = ProcessInfo.Rule.PDFFileOptionsNativeAttachmentsAlwaysWanted
+        Dim myNativeAttachmentsAlwaysWanted As Boolean = ProcessInfo.Rule.PDFFileOptionsNativeAttachmentsAlwaysWanted
 
         myRDOAttachments = myRDOEmail.Attachments
 
@@ -100,7 +100,7 @@ Partial Public Class CProcessPDF
                     myOutputMSGFileName = myOutputMSGFileName.Replace(".tmp", ".pdf")
                     myRDOAttachment.SaveAsFile(myOutputMSGFileName)
 
-                    If myTreatAttachmentRedundant Then
+                    If myNativeAttachmentsAlwaysWanted Then
                         ProcessInfo.ListOfFailedAttachments.Add(myOutputMSGFileName)
                         ProcessInfo.ListOfOriginalFailedAttachments.Add(myRDOAttachment.FileName)
                     Else
@@ -109,7 +109,7 @@ Partial Public Class CProcessPDF
                         Dim pdfDoc = New Gnostice.PDFOne.PDFDocument("YOUR-PDFONE-LICENSE-KEY")
                         Dim oFile = New MemoryStream(File.ReadAllBytes(myOutputMSGFileName))
 
-                        myFlattenFormFieldsCount = 0
+                        myImagesCount = 0
                         Dim bAnyError = False
                         Dim images As ArrayList
 
@@ -151,10 +151,10 @@ Partial Public Class CProcessPDF
                             ' this block the count is always zero and the rasterising path below
                             ' runs only when the load failed.
                             images = pdfDoc.GetPageElements("-", Gnostice.PDFOne.PDFPageElementType.Image)
-                            myFlattenFormFieldsCount = images.Count
-                            If myFlattenFormFieldsCount > 0 Then
-                                WriteToLog("SaveAttachmentsAsPDF", "Process #" & ProcessInfo.ProcessNumber & " Handling " & myFlattenFormFieldsCount & " images and attempting to process")
-                                myFlattenFormFieldsCount = 0
+                            myImagesCount = images.Count
+                            If myImagesCount > 0 Then
+                                WriteToLog("SaveAttachmentsAsPDF", "Process #" & ProcessInfo.ProcessNumber & " Handling " & myImagesCount & " images and attempting to process")
+                                myImagesCount = 0
                             End If
                         End If
 
@@ -163,7 +163,7 @@ Partial Public Class CProcessPDF
 
                         ' A PDF that could not be loaded is turned into images and back into a PDF
                         ' instead of being attached as it is.
-                        If myFlattenFormFieldsCount > 0 Or bAnyError Then
+                        If myImagesCount > 0 Or bAnyError Then
 
                             WriteToLog("SaveAttachmentsAsPDF", "Process #" & ProcessInfo.ProcessNumber & " PDF Conversion required")
 
@@ -283,7 +283,7 @@ Partial Public Class CProcessPDF
                     myOutputDocFileName = myOutputDocFileName.Replace(".tmp", myExt)
 
                     myRDOAttachment.SaveAsFile(myOutputDocFileName)
-                    If myTreatAttachmentRedundant Then
+                    If myNativeAttachmentsAlwaysWanted Then
                         mySaveasPDF = False
                     Else
                         mySaveasPDF = SaveDOCAsPDF(myOutputDocFileName)
@@ -306,7 +306,7 @@ Partial Public Class CProcessPDF
                     myOutputXLSFileName = myOutputXLSFileName.Replace(".tmp", myExt)
 
                     myRDOAttachment.SaveAsFile(myOutputXLSFileName)
-                    If myTreatAttachmentRedundant Then
+                    If myNativeAttachmentsAlwaysWanted Then
                         mySaveasPDF = False
                     Else
                         mySaveasPDF = SaveXLSAsPDF(myOutputXLSFileName)
@@ -327,7 +327,7 @@ Partial Public Class CProcessPDF
                     myOutputPPTFileName = myOutputPPTFileName.Replace(".tmp", myExt)
 
                     myRDOAttachment.SaveAsFile(myOutputPPTFileName)
-                    If myTreatAttachmentRedundant Then
+                    If myNativeAttachmentsAlwaysWanted Then
                         mySaveasPDF = False
                     Else
                         mySaveasPDF = SavePPTAsPDF(myOutputPPTFileName)
@@ -351,7 +351,7 @@ Partial Public Class CProcessPDF
                     myOutputIMGFileName = myOutputIMGFileName.Replace(".tmp", myExt)
 
                     myRDOAttachment.SaveAsFile(myOutputIMGFileName)
-                    If myTreatAttachmentRedundant Then
+                    If myNativeAttachmentsAlwaysWanted Then
                         mySaveasPDF = False
                     Else
                         mySaveasPDF = SaveIMGAsPDF(myOutputIMGFileName)
@@ -373,7 +373,7 @@ Partial Public Class CProcessPDF
                     myOutputTXTFileName = myOutputTXTFileName.Replace(".tmp", myExt)
 
                     myRDOAttachment.SaveAsFile(myOutputTXTFileName)
-                    If myTreatAttachmentRedundant Then
+                    If myNativeAttachmentsAlwaysWanted Then
                         mySaveasPDF = False
                     Else
                         mySaveasPDF = SaveTXTAsPDF(myOutputTXTFileName)
@@ -393,15 +393,15 @@ Partial Public Class CProcessPDF
                     Dim myTempMSGFileName = CYSUtil.YSUtil_GetTempFileName("TEMP")
                     myTempMSGFileName = myTempMSGFileName.Replace(".tmp", ".msg")
 
-                    mySkip_ICS_VCS = CYSUtil.YSUtil_GetTempFileName("TEMP")
-                    mySkip_ICS_VCS = mySkip_ICS_VCS.Replace(".tmp", ".ics")
+                    myCalendarFileName = CYSUtil.YSUtil_GetTempFileName("TEMP")
+                    myCalendarFileName = myCalendarFileName.Replace(".tmp", ".ics")
 
                     theStepNumber = 121
-                    myRDOAttachment.SaveAsFile(mySkip_ICS_VCS)
+                    myRDOAttachment.SaveAsFile(myCalendarFileName)
 
                     ' Waits for IsDone to report the saved calendar file as finished, pumping
                     ' Windows messages so the UI keeps responding and polling every 200 ms.
-                    Do While Not IsDone(mySkip_ICS_VCS)
+                    Do While Not IsDone(myCalendarFileName)
                         System.Windows.Forms.Application.DoEvents()
                         System.Threading.Thread.Sleep(200)
                     Loop
@@ -421,37 +421,37 @@ Partial Public Class CProcessPDF
 
                     theStepNumber = 125
 
-                    tempRDO.Import(mySkip_ICS_VCS, rdoSaveAsType.olVCal)
-                    GlobalShared.MyDeleteFile(mySkip_ICS_VCS)
+                    tempRDO.Import(myCalendarFileName, rdoSaveAsType.olVCal)
+                    GlobalShared.MyDeleteFile(myCalendarFileName)
                     ' The same name is reused with .msg, so a name ending in .ics now ends in
                     ' .msg. A failed conversion therefore keeps the message built from the
                     ' calendar rather than the .ics file.
-                    mySkip_ICS_VCS = mySkip_ICS_VCS.Replace(".ics", ".msg")
+                    myCalendarFileName = myCalendarFileName.Replace(".ics", ".msg")
 
                     theStepNumber = 126
                     tempRDO.Save()
                     theStepNumber = 127
 
-                    tempRDO.SaveAs(mySkip_ICS_VCS, rdoSaveAsType.olMSG)
+                    tempRDO.SaveAs(myCalendarFileName, rdoSaveAsType.olMSG)
                     ' Released first, so the temporary message file is no longer held open when it is deleted.
                     CYSUtil.YSUtil_DestroyComObject(tempRDO)
                     tempRDO = Nothing
                     GlobalShared.MyDeleteFile(myTempMSGFileName)
 
                     theStepNumber = 128
-                    If myTreatAttachmentRedundant Then
+                    If myNativeAttachmentsAlwaysWanted Then
                         mySaveasPDF = False
                     Else
-                        mySaveasPDF = SaveMSGAsPDF(mySkip_ICS_VCS, myRDOAttachment.FileName)
+                        mySaveasPDF = SaveMSGAsPDF(myCalendarFileName, myRDOAttachment.FileName)
                     End If
                     ' On success here, as in the .msg and .zip branches, nothing is added to
                     ' ListOfOriginalAttachments.
                     If mySaveasPDF = False Then
                         'False, file will be attached in original format
-                        ProcessInfo.ListOfFailedAttachments.Add(mySkip_ICS_VCS)
+                        ProcessInfo.ListOfFailedAttachments.Add(myCalendarFileName)
                         ProcessInfo.ListOfOriginalFailedAttachments.Add(myRDOAttachment.FileName)
                     Else
-                        GlobalShared.MyDeleteFile(mySkip_ICS_VCS)
+                        GlobalShared.MyDeleteFile(myCalendarFileName)
                     End If
 
 
@@ -461,7 +461,7 @@ Partial Public Class CProcessPDF
                     myOutputMSGFileName = CYSUtil.YSUtil_GetTempFileNameGUID("TEMP")
                     myOutputMSGFileName = myOutputMSGFileName.Replace(".tmp", ".msg")
                     myRDOAttachment.SaveAsFile(myOutputMSGFileName)
-                    If myTreatAttachmentRedundant Then
+                    If myNativeAttachmentsAlwaysWanted Then
                         mySaveasPDF = False
                     Else
                         mySaveasPDF = SaveMSGAsPDF(myOutputMSGFileName, myRDOAttachment.FileName)
@@ -481,7 +481,7 @@ Partial Public Class CProcessPDF
 
                     myRDOAttachment.SaveAsFile(myOutputZIPFileName)
 
-                    If myTreatAttachmentRedundant Then
+                    If myNativeAttachmentsAlwaysWanted Then
                         mySaveasPDF = False
                     Else
                         mySaveasPDF = SaveZIPAsPDF(myOutputZIPFileName)
@@ -507,7 +507,7 @@ Partial Public Class CProcessPDF
 
                         WriteToLog("SaveAttachmentsAsPDF ", "Process #" & ProcessInfo.ProcessNumber & " myTempPUBFullPath :" & myTempPUBFullPath)
 
-                        If myTreatAttachmentRedundant Then
+                        If myNativeAttachmentsAlwaysWanted Then
                             mySaveasPDF = False
                         Else
                             mySaveasPDF = SavePUBAsPDF(myTempPUBFullPath)

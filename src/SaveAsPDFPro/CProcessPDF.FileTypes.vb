@@ -401,11 +401,11 @@ L0:
 
         SaveZIPAsPDF = False
         Dim theZipFileName As String
-        Dim pdfFile As C1.C1Zip.C1ZipFile
+        Dim zipFile As C1.C1Zip.C1ZipFile
         Dim zipEntry As C1.C1Zip.C1ZipEntry
         Dim zipEntries As C1.C1Zip.C1ZipEntryCollection
         Dim zCount As Integer
-        Dim tName, tLength, tExtension As String
+        Dim tName, tFileName, tExtension As String
         Dim ListOfOriginalFiles As New ArrayList
         Dim ListOfConvertedFiles As New ArrayList
 
@@ -414,9 +414,9 @@ L0:
 
             WriteToLog("SaveZIPAsPDF", "Process #" & ProcessInfo.ProcessNumber & " Zip file candidate: " & theZipFileName)
 
-            pdfFile = New C1.C1Zip.C1ZipFile(theZipFileName)
+            zipFile = New C1.C1Zip.C1ZipFile(theZipFileName)
 
-            zipEntries = pdfFile.Entries
+            zipEntries = zipFile.Entries
             For zCount = 0 To zipEntries.Count - 1
                 tName = ElnetoShared.CYSUtil.YSUtil_GetTempFileNameGUID("TEMP")
 
@@ -431,19 +431,19 @@ L0:
                         If Not (zipEntry.IsEncrypted) Then
                             WriteToLog("SaveZIPAsPDF", "Process #" & ProcessInfo.ProcessNumber & " Zip entry candidate: " & zipEntry.FileName)
 
-                            tLength = zipEntry.FileName
+                            tFileName = zipEntry.FileName
                             ' Both lists are always added to together, so index zCount pairs an
                             ' entry's name inside the archive with its extracted temp file. The
                             ' loops below depend on that pairing.
-                            ListOfOriginalFiles.Add(tLength)
-                            tExtension = System.IO.Path.GetExtension(tLength)
+                            ListOfOriginalFiles.Add(tFileName)
+                            tExtension = System.IO.Path.GetExtension(tFileName)
                             ' The extracted copy keeps the entry's extension on a unique temp
                             ' name, because the converter is chosen by extension. For report.xlsx,
                             ' the .tmp suffix becomes .xlsx.
-                            tLength = tName.Replace(".tmp", tExtension)
+                            tFileName = tName.Replace(".tmp", tExtension)
 
-                            zipEntry.Extract(tLength)
-                            ListOfConvertedFiles.Add(tLength)
+                            zipEntry.Extract(tFileName)
+                            ListOfConvertedFiles.Add(tFileName)
                         End If
                     End If
                 End If
@@ -451,8 +451,8 @@ L0:
             Next
             zipEntries = Nothing
 
-            pdfFile.Close()
-            pdfFile = Nothing
+            zipFile.Close()
+            zipFile = Nothing
         End If
 
         Dim zListCounter = 0
@@ -462,41 +462,41 @@ L0:
         For zCount = 0 To ListOfConvertedFiles.Count - 1
 
             'Here file type attachments are processed.
-            tLength = ListOfConvertedFiles(zCount)
+            tFileName = ListOfConvertedFiles(zCount)
 
             ' Raised only when PDFEvents is set. The event is Shared, so handlers receive it from
             ' every instance.
-            If ProcessInfo.PDFEvents Then RaiseEvent ProgressName("Zipped Attachment: " & tLength)
+            If ProcessInfo.PDFEvents Then RaiseEvent ProgressName("Zipped Attachment: " & tFileName)
 
-            WriteToLog("SaveZipAsPDF", "Process #" & ProcessInfo.ProcessNumber & " Working on " & tLength)
+            WriteToLog("SaveZipAsPDF", "Process #" & ProcessInfo.ProcessNumber & " Working on " & tFileName)
 
-            tExtension = System.IO.Path.GetExtension(tLength)
+            tExtension = System.IO.Path.GetExtension(tFileName)
             tExtension = tExtension.ToLower
             ' Extracted PDFs are passed through as they are. The cleanup loop below keeps them,
             ' since they are now in ListOfAttachments.
             If tExtension = ".pdf" Then
-                ProcessInfo.ListOfAttachments.Add(tLength)
+                ProcessInfo.ListOfAttachments.Add(tFileName)
                 retValue = True
             Else
 
                 If tExtension = ".htm" Or tExtension = ".html" Or tExtension = ".rtf" Or tExtension = ".doc" Or tExtension = ".docx" Then
-                    retValue = SaveDOCAsPDF(tLength)
+                    retValue = SaveDOCAsPDF(tFileName)
                 ElseIf tExtension = ".xls" Or tExtension = ".xlsx" Or tExtension = ".xlsm" Or tExtension = ".csv" Then
-                    retValue = SaveXLSAsPDF(tLength)
+                    retValue = SaveXLSAsPDF(tFileName)
                 ElseIf tExtension = ".ppt" Or tExtension = ".pptx" Then
-                    retValue = SavePPTAsPDF(tLength)
+                    retValue = SavePPTAsPDF(tFileName)
                 ElseIf tExtension = ".jpg" Or tExtension = ".jpeg" Or tExtension = ".gif" Or tExtension = ".tif" Or tExtension = ".tiff" Or tExtension = ".png" Or tExtension = ".bmp" Or tExtension = ".fax" Or tExtension = ".emf" Or tExtension = ".psd" Or tExtension = ".pcd" Or tExtension = ".pcx" Or tExtension = ".pnm" Or tExtension = ".tga" Or tExtension = ".tla" Or tExtension = ".wbmp" Or tExtension = ".wmf" Then
-                    retValue = SaveIMGAsPDF(tLength)
+                    retValue = SaveIMGAsPDF(tFileName)
                 ElseIf tExtension = ".txt" Or tExtension = ".vcf" Then
-                    retValue = SaveTXTAsPDF(tLength)
+                    retValue = SaveTXTAsPDF(tFileName)
                 ElseIf tExtension = ".msg" Then
                     ' The entry's name inside the archive is passed too, looked up by the same
                     ' index.
-                    retValue = SaveMSGAsPDF(tLength, ListOfOriginalFiles(zCount))
+                    retValue = SaveMSGAsPDF(tFileName, ListOfOriginalFiles(zCount))
                 ElseIf tExtension = ".zip" Then
-                    retValue = SaveZIPAsPDF(tLength)
+                    retValue = SaveZIPAsPDF(tFileName)
                 ElseIf tExtension = ".pub" Then
-                    retValue = SavePUBAsPDF(tLength)
+                    retValue = SavePUBAsPDF(tFileName)
                 Else
                     retValue = False
                 End If
@@ -505,21 +505,21 @@ L0:
             ' The first entry that fails to convert stops the loop, and False is returned. Later
             ' entries are neither converted nor listed as originals.
             If retValue = False Then Exit For
-            tLength = ListOfOriginalFiles(zCount)
+            tFileName = ListOfOriginalFiles(zCount)
             If tExtension <> ".msg" Then
 
-                ProcessInfo.ListOfOriginalAttachments.Add(tLength)
+                ProcessInfo.ListOfOriginalAttachments.Add(tFileName)
             End If
 
         Next
 
         'delete files not in PDF format
         For zCount = 0 To ListOfConvertedFiles.Count - 1
-            tLength = ListOfConvertedFiles(zCount)
-            If tLength.EndsWith(".pdf", StringComparison.OrdinalIgnoreCase) Then
+            tFileName = ListOfConvertedFiles(zCount)
+            If tFileName.EndsWith(".pdf", StringComparison.OrdinalIgnoreCase) Then
 
             Else
-                MyDeleteFile(tLength)
+                MyDeleteFile(tFileName)
             End If
         Next
         Return retValue
@@ -528,10 +528,10 @@ L0:
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred. Process #" & ProcessInfo.ProcessNumber & "  Reason: " & Err.Description,
                MsgBoxResult.Ok, "SaveAsPDFPro.SaveZIPAsPDF")
         ' An error while extracting leaves the zip open: close it and delete what was extracted.
-        If pdfFile IsNot Nothing Then
-            pdfFile.Close()
-            For Each tLength In ListOfConvertedFiles
-                MyDeleteFile(tLength)
+        If zipFile IsNot Nothing Then
+            zipFile.Close()
+            For Each tFileName In ListOfConvertedFiles
+                MyDeleteFile(tFileName)
             Next
         End If
 
@@ -642,9 +642,9 @@ L0:
 
 #Region "Log File"
     Sub WriteToLog(ByRef moduleName As String, ByRef message As String)
-        Dim m_Log As New CLog
-        m_Log.SaveMessage("SaveAsPDFPro", moduleName, message, False)
-        m_Log = Nothing
+        Dim logger As New CLog
+        logger.SaveMessage("SaveAsPDFPro", moduleName, message, False)
+        logger = Nothing
     End Sub
 #End Region
     Public Function IsDone(ByVal ThePath As String) As Boolean

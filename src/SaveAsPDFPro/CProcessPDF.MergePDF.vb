@@ -202,9 +202,9 @@ ErrorHandler:
     ''' matches.
     ''' </summary>
     Private Function FileContainsCommentedOutHeader(ByVal path As String) As Boolean
-        Dim files As String = File.ReadAllText(path)
+        Dim fileText As String = File.ReadAllText(path)
         Dim Commented As String = "<![endif]--><!--[if !mso]><!-->" & vbCrLf & "</head>" & vbCrLf
-        Return files.Contains(Commented)
+        Return fileText.Contains(Commented)
 
     End Function
 

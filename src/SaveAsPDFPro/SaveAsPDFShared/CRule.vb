@@ -1451,7 +1451,7 @@ ErrorHandler:
 
         ' Each monitored folder is rebuilt as a new COutlookFolder, so the two rules never share
         ' folder objects and editing one rule's folder does not touch the other.
-        Dim myFolder As COutlookFolder, myUH As COutlookFolder
+        Dim myFolder As COutlookFolder, myFolderCopy As COutlookFolder
         Dim jj As Integer
         Dim myFolders As COutlookFolders
 
@@ -1461,13 +1461,13 @@ ErrorHandler:
         ' Zero-based loop. An empty source list adds nothing.
         For jj = 0 To m_monitoredFoldersList.Count - 1
             myFolder = m_monitoredFoldersList.Item(jj)
-            myUH = New COutlookFolder
-            myUH.Name = myFolder.Name
-            myUH.FullPathName = myFolder.FullPathName
-            myUH.EntryId = myFolder.EntryId
-            myUH.StoreId = myFolder.StoreId
-            myFolders.Add(myUH)
-            myUH = Nothing
+            myFolderCopy = New COutlookFolder
+            myFolderCopy.Name = myFolder.Name
+            myFolderCopy.FullPathName = myFolder.FullPathName
+            myFolderCopy.EntryId = myFolder.EntryId
+            myFolderCopy.StoreId = myFolder.StoreId
+            myFolders.Add(myFolderCopy)
+            myFolderCopy = Nothing
             myFolder = Nothing
         Next
 
@@ -1587,25 +1587,25 @@ ErrorHandler:
 
         Dim myResult As String
         Dim errorInfo As String
-        Dim FileFormats As String
+        Dim actionsText As String
 
-        ' Used only by the error handler. The normal path returns FileFormats.
+        ' Used only by the error handler. The normal path returns actionsText.
         myResult = "Save as PDF"
 
-        FileFormats = ""
+        actionsText = ""
 
-        ' PDF and TIF combine into "Save as PDF and TIF". If neither is wanted, FileFormats stays
+        ' PDF and TIF combine into "Save as PDF and TIF". If neither is wanted, actionsText stays
         ' empty and the summary starts with the email/attachment phrase and its leading space.
         If m_PDFFileOptionsSaveAsPDFFormatWanted Then
-            FileFormats = "Save as PDF"
+            actionsText = "Save as PDF"
 
             If m_PDFFileOptionsSaveAsTIFFormatWanted Then
-                FileFormats = FileFormats & " and TIF"
+                actionsText = actionsText & " and TIF"
             End If
 
         Else
             If m_PDFFileOptionsSaveAsTIFFormatWanted Then
-                FileFormats = "Save as TIF"
+                actionsText = "Save as TIF"
             End If
 
         End If
@@ -1615,16 +1615,16 @@ ErrorHandler:
         ' below.
         If m_PDFFileOptionsSaveAllAsOneWanted Or m_PDFFileOptionsSaveEmailWanted Or m_PDFFileOptionsMonolithicFileWanted Then
 
-            FileFormats = FileFormats & " the email"
+            actionsText = actionsText & " the email"
 
             If m_PDFFileOptionsSaveAllAsOneWanted Or m_PDFFileOptionsSaveAttachmentsWanted Or m_PDFFileOptionsMonolithicFileWanted Then
-                FileFormats = FileFormats & " and all attachments"
+                actionsText = actionsText & " and all attachments"
             End If
         Else
             ' Reached only when the email itself is not saved. The phrase then has no " and ",
             ' giving for example "Save as PDF all attachments".
             If m_PDFFileOptionsSaveAllAsOneWanted Or m_PDFFileOptionsSaveAttachmentsWanted Or m_PDFFileOptionsMonolithicFileWanted Then
-                FileFormats = FileFormats & " all attachments"
+                actionsText = actionsText & " all attachments"
             End If
         End If
 
@@ -1634,44 +1634,44 @@ ErrorHandler:
             ' A custom program takes priority over the built-in command in the summary. The
             ' built-in command defaults to "Copy".
             If m_actionsExecuteCustomWanted Then
-                FileFormats = FileFormats & " and execute '" & m_actionsExecuteCustom & "'"
+                actionsText = actionsText & " and execute '" & m_actionsExecuteCustom & "'"
             Else
-                FileFormats = FileFormats & " and execute '" & m_actionsExecuteBuiltInCommand & "'"
+                actionsText = actionsText & " and execute '" & m_actionsExecuteBuiltInCommand & "'"
 
             End If
         End If
 
         If m_actionsCategorySuccessfulWanted Then
-            FileFormats = FileFormats & " and give the email the category '" & m_actionsCategoriesSuccessful & "' if successful conversion"
+            actionsText = actionsText & " and give the email the category '" & m_actionsCategoriesSuccessful & "' if successful conversion"
         End If
         If m_actionsCategoryFailureWanted Then
-            FileFormats = FileFormats & " and give the email the category '" & m_actionsCategoriesFailure & "' if failure to convert"
+            actionsText = actionsText & " and give the email the category '" & m_actionsCategoriesFailure & "' if failure to convert"
         End If
 
         ' Exactly one post-processing phrase is added, chosen by the integer code. Codes other
         ' than 0, 1 and 2 add nothing.
         If m_actionsPostProcessEmail = m_optPostProcessing_read Then
-            FileFormats = FileFormats & " and mark the email as read"
+            actionsText = actionsText & " and mark the email as read"
         Else
             If m_actionsPostProcessEmail = m_optPostProcessing_unread Then
-                FileFormats = FileFormats & " and mark the email as unread"
+                actionsText = actionsText & " and mark the email as unread"
             Else
                 If m_actionsPostProcessEmail = m_optPostProcessing_delete Then
-                    FileFormats = FileFormats & " and delete the email"
+                    actionsText = actionsText & " and delete the email"
                 End If
             End If
         End If
         If m_actionsPrintWanted Then
-            FileFormats = FileFormats & " and print it using rule '" & m_actionsAutoPrintProRule & "'"
+            actionsText = actionsText & " and print it using rule '" & m_actionsAutoPrintProRule & "'"
         End If
 
         ' Only the folder's display name appears in the summary. The entry and store ids that
         ' locate the folder are not shown.
         If m_actionsMoveToFolderWanted Then
-            FileFormats = FileFormats & " and move the email to folder " & m_actionsMoveToFolderName
+            actionsText = actionsText & " and move the email to folder " & m_actionsMoveToFolderName
         End If
 
-        ActionsAsText = FileFormats
+        ActionsAsText = actionsText
 
         Exit Function
 
@@ -1703,141 +1703,139 @@ ErrorHandler:
 
         On Error GoTo ErrorHandler
 
-        Dim myResult As String, errorInfo As String
+        Dim myResult As String, errorInfo As String, ruleXML As String
 
         myResult = ""
 
-        ' Despite its name, errorInfo accumulates the XML here. It holds an error message only
-        ' inside the handler.
-        errorInfo = "<Rule>" & vbCrLf
-        errorInfo = errorInfo & "  <RuleId>" & m_ruleId & "</RuleId>" & vbCrLf
+        ruleXML = "<Rule>" & vbCrLf
+        ruleXML = ruleXML & "  <RuleId>" & m_ruleId & "</RuleId>" & vbCrLf
         ' A Boolean concatenated into a string becomes "True" or "False", so flags are written in
         ' that form without encoding.
-        errorInfo = errorInfo & "  <Enabled>" & m_enabled & "</Enabled>" & vbCrLf
-        errorInfo = errorInfo & "  <RuleLocked>" & m_ruleLocked & "</RuleLocked>" & vbCrLf
+        ruleXML = ruleXML & "  <Enabled>" & m_enabled & "</Enabled>" & vbCrLf
+        ruleXML = ruleXML & "  <RuleLocked>" & m_ruleLocked & "</RuleLocked>" & vbCrLf
         ' Free-text values go through XMLEncode so that characters such as < and & in a subject,
         ' path or keyword pattern cannot break the element structure.
-        errorInfo = errorInfo & "  <Tag>" & XMLEncode(m_tag) & "</Tag>" & vbCrLf
+        ruleXML = ruleXML & "  <Tag>" & XMLEncode(m_tag) & "</Tag>" & vbCrLf
         ' Date.ToString uses the current culture's format, so reading the value back depends on
         ' parsing it with the same culture. m_dateLastUsed is written the same way even when it
         ' still holds the default Date value.
-        errorInfo = errorInfo & "  <DateCreated>" & m_dateCreated.ToString & "</DateCreated>" & vbCrLf
-        errorInfo = errorInfo & "  <DateModified>" & m_dateModified.ToString & "</DateModified>" & vbCrLf
-        errorInfo = errorInfo & "  <DateLastUsed>" & m_dateLastUsed.ToString & "</DateLastUsed>" & vbCrLf
-        errorInfo = errorInfo & "  <ConditionTypeAllWanted>" & m_conditionTypeAllWanted & "</ConditionTypeAllWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ConditionTypeToWanted>" & m_conditionTypeToWanted & "</ConditionTypeToWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ConditionTypeSubjectWanted>" & m_conditionTypeSubjectWanted & "</ConditionTypeSubjectWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ConditionTypeBodyWanted>" & m_conditionTypeBodyWanted & "</ConditionTypeBodyWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ConditionTypeSenderWanted>" & m_conditionTypeSenderWanted & "</ConditionTypeSenderWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ConditionToValue>" & XMLEncode(m_conditionToValue) & "</ConditionToValue>" & vbCrLf
-        errorInfo = errorInfo & "  <ConditionSubjectValue>" & XMLEncode(m_conditionSubjectValue) & "</ConditionSubjectValue>" & vbCrLf
-        errorInfo = errorInfo & "  <ConditionBodyValue>" & XMLEncode(m_conditionBodyValue) & "</ConditionBodyValue>" & vbCrLf
-        errorInfo = errorInfo & "  <ConditionSenderValue>" & XMLEncode(m_conditionSenderValue) & "</ConditionSenderValue>" & vbCrLf
-        errorInfo = errorInfo & "  <EnabledTimedRuleWanted>" & m_EnabledTimedRuleWanted & "</EnabledTimedRuleWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ConditionSeriesInfo>" & XMLEncode(m_ConditionSeriesInfo) & "</ConditionSeriesInfo>" & vbCrLf
-        errorInfo = errorInfo & "  <TimedRuleNextOccurrence>" & XMLEncode(m_TimedRuleNextOccurrence) & "</TimedRuleNextOccurrence>" & vbCrLf
+        ruleXML = ruleXML & "  <DateCreated>" & m_dateCreated.ToString & "</DateCreated>" & vbCrLf
+        ruleXML = ruleXML & "  <DateModified>" & m_dateModified.ToString & "</DateModified>" & vbCrLf
+        ruleXML = ruleXML & "  <DateLastUsed>" & m_dateLastUsed.ToString & "</DateLastUsed>" & vbCrLf
+        ruleXML = ruleXML & "  <ConditionTypeAllWanted>" & m_conditionTypeAllWanted & "</ConditionTypeAllWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ConditionTypeToWanted>" & m_conditionTypeToWanted & "</ConditionTypeToWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ConditionTypeSubjectWanted>" & m_conditionTypeSubjectWanted & "</ConditionTypeSubjectWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ConditionTypeBodyWanted>" & m_conditionTypeBodyWanted & "</ConditionTypeBodyWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ConditionTypeSenderWanted>" & m_conditionTypeSenderWanted & "</ConditionTypeSenderWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ConditionToValue>" & XMLEncode(m_conditionToValue) & "</ConditionToValue>" & vbCrLf
+        ruleXML = ruleXML & "  <ConditionSubjectValue>" & XMLEncode(m_conditionSubjectValue) & "</ConditionSubjectValue>" & vbCrLf
+        ruleXML = ruleXML & "  <ConditionBodyValue>" & XMLEncode(m_conditionBodyValue) & "</ConditionBodyValue>" & vbCrLf
+        ruleXML = ruleXML & "  <ConditionSenderValue>" & XMLEncode(m_conditionSenderValue) & "</ConditionSenderValue>" & vbCrLf
+        ruleXML = ruleXML & "  <EnabledTimedRuleWanted>" & m_EnabledTimedRuleWanted & "</EnabledTimedRuleWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ConditionSeriesInfo>" & XMLEncode(m_ConditionSeriesInfo) & "</ConditionSeriesInfo>" & vbCrLf
+        ruleXML = ruleXML & "  <TimedRuleNextOccurrence>" & XMLEncode(m_TimedRuleNextOccurrence) & "</TimedRuleNextOccurrence>" & vbCrLf
 
         ' The folder list writes its own XML block, indented by two spaces to match the other
         ' children. It is placed between the condition settings and the file options.
-        errorInfo = errorInfo & m_monitoredFoldersList.ToXML("  ")
+        ruleXML = ruleXML & m_monitoredFoldersList.ToXML("  ")
 
-        errorInfo = errorInfo & "  <PDFFileOptionsSaveFolder>" & XMLEncode(m_PDFFileOptionsSaveFolder) & "</PDFFileOptionsSaveFolder>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsSaveAllAsOneWanted>" & m_PDFFileOptionsSaveAllAsOneWanted & "</PDFFileOptionsSaveAllAsOneWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsMonolithicFileWanted>" & m_PDFFileOptionsMonolithicFileWanted & "</PDFFileOptionsMonolithicFileWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsMonolithicFileName>" & XMLEncode(m_PDFFileOptionsMonolithicFileName) & "</PDFFileOptionsMonolithicFileName>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsSaveEmailWanted>" & m_PDFFileOptionsSaveEmailWanted & "</PDFFileOptionsSaveEmailWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsSaveAttachmentsFolder>" & XMLEncode(m_PDFFileOptionsSaveAttachmentsFolder) & "</PDFFileOptionsSaveAttachmentsFolder>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsSaveAttachmentsWanted>" & m_PDFFileOptionsSaveAttachmentsWanted & "</PDFFileOptionsSaveAttachmentsWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsIncludeEmailWithAttachments>" & m_PDFFileOptionsIncludeEmailWithAttachments & "</PDFFileOptionsIncludeEmailWithAttachments>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsIncludeEmailPosition>" & XMLEncode(m_PDFFileOptionsIncludeEmailPosition) & "</PDFFileOptionsIncludeEmailPosition>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsPortfolioWanted>" & m_PDFFileOptionsPortfolioWanted & "</PDFFileOptionsPortfolioWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsRenameWanted>" & m_PDFFileOptionsRenameWanted & "</PDFFileOptionsRenameWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsRenameKeywords>" & XMLEncode(m_PDFFileOptionsRenameKeywords) & "</PDFFileOptionsRenameKeywords>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsSaveFolder>" & XMLEncode(m_PDFFileOptionsSaveFolder) & "</PDFFileOptionsSaveFolder>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsSaveAllAsOneWanted>" & m_PDFFileOptionsSaveAllAsOneWanted & "</PDFFileOptionsSaveAllAsOneWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsMonolithicFileWanted>" & m_PDFFileOptionsMonolithicFileWanted & "</PDFFileOptionsMonolithicFileWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsMonolithicFileName>" & XMLEncode(m_PDFFileOptionsMonolithicFileName) & "</PDFFileOptionsMonolithicFileName>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsSaveEmailWanted>" & m_PDFFileOptionsSaveEmailWanted & "</PDFFileOptionsSaveEmailWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsSaveAttachmentsFolder>" & XMLEncode(m_PDFFileOptionsSaveAttachmentsFolder) & "</PDFFileOptionsSaveAttachmentsFolder>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsSaveAttachmentsWanted>" & m_PDFFileOptionsSaveAttachmentsWanted & "</PDFFileOptionsSaveAttachmentsWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsIncludeEmailWithAttachments>" & m_PDFFileOptionsIncludeEmailWithAttachments & "</PDFFileOptionsIncludeEmailWithAttachments>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsIncludeEmailPosition>" & XMLEncode(m_PDFFileOptionsIncludeEmailPosition) & "</PDFFileOptionsIncludeEmailPosition>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsPortfolioWanted>" & m_PDFFileOptionsPortfolioWanted & "</PDFFileOptionsPortfolioWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsRenameWanted>" & m_PDFFileOptionsRenameWanted & "</PDFFileOptionsRenameWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsRenameKeywords>" & XMLEncode(m_PDFFileOptionsRenameKeywords) & "</PDFFileOptionsRenameKeywords>" & vbCrLf
         ' Option Strict Off converts this Boolean to "True" or "False" before XMLEncode sees it,
         ' so the output matches the unencoded Boolean tags.
-        errorInfo = errorInfo & "  <PDFFileOptionsRenameTruncateFields>" & XMLEncode(m_PDFFileOptionsRenameTruncateFields) & "</PDFFileOptionsRenameTruncateFields>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsRenameTruncateFieldsCount>" & XMLEncode(m_PDFFileOptionsRenameTruncateFieldsCount) & "</PDFFileOptionsRenameTruncateFieldsCount>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsFolderTruncateFields>" & XMLEncode(m_PDFFileOptionsFolderTruncateFields) & "</PDFFileOptionsFolderTruncateFields>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsFolderTruncateFieldsCount>" & XMLEncode(m_PDFFileOptionsFolderTruncateFieldsCount) & "</PDFFileOptionsFolderTruncateFieldsCount>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsAttachmentsRenameKeywords>" & XMLEncode(m_PDFFileOptionsAttachmentsRenameKeywords) & "</PDFFileOptionsAttachmentsRenameKeywords>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsRenameOverwriteWanted>" & m_PDFFileOptionsRenameOverwriteWanted & "</PDFFileOptionsRenameOverwriteWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsRenameDateFormat>" & XMLEncode(m_PDFFileOptionsRenameDateFormat) & "</PDFFileOptionsRenameDateFormat>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsRenameTimeFormat>" & XMLEncode(m_PDFFileOptionsRenameTimeFormat) & "</PDFFileOptionsRenameTimeFormat>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsFolderWanted>" & m_PDFFileOptionsFolderWanted & "</PDFFileOptionsFolderWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsFolderKeywords>" & XMLEncode(m_PDFFileOptionsFolderKeywords) & "</PDFFileOptionsFolderKeywords>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsFolderPromptForText>" & XMLEncode(m_PDFFileOptionsFolderPromptForText) & "</PDFFileOptionsFolderPromptForText>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsBates>" & XMLEncode(m_PDFFileOptionsBates) & "</PDFFileOptionsBates>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsIncrementBatesAttachments>" & XMLEncode(m_PDFFileOptionsIncrementBatesAttachments) & "</PDFFileOptionsIncrementBatesAttachments>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsFolderDateFormat>" & XMLEncode(m_PDFFileOptionsFolderDateFormat) & "</PDFFileOptionsFolderDateFormat>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsFolderTimeFormat>" & XMLEncode(m_PDFFileOptionsFolderTimeFormat) & "</PDFFileOptionsFolderTimeFormat>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsNativeAttachmentsAlwaysWanted>" & m_PDFFileOptionsNativeAttachmentsAlwaysWanted & "</PDFFileOptionsNativeAttachmentsAlwaysWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsSaveAsPDFFormatWanted>" & m_PDFFileOptionsSaveAsPDFFormatWanted & "</PDFFileOptionsSaveAsPDFFormatWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsSaveAsTIFFormatWanted>" & m_PDFFileOptionsSaveAsTIFFormatWanted & "</PDFFileOptionsSaveAsTIFFormatWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsPromptBeforeFolderSaveWanted>" & m_PDFFileOptionsPromptBeforeFolderSaveWanted & "</PDFFileOptionsPromptBeforeFolderSaveWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsPromptBeforeFolderSaveAttachmentsWanted>" & m_PDFFileOptionsPromptBeforeFolderSaveAttachmentsWanted & "</PDFFileOptionsPromptBeforeFolderSaveAttachmentsWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <PDFFileOptionsPromptBeforeFolderSavePortfolioWanted>" & m_PDFFileOptionsPromptBeforeFolderSavePortfolioWanted & "</PDFFileOptionsPromptBeforeFolderSavePortfolioWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsRenameTruncateFields>" & XMLEncode(m_PDFFileOptionsRenameTruncateFields) & "</PDFFileOptionsRenameTruncateFields>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsRenameTruncateFieldsCount>" & XMLEncode(m_PDFFileOptionsRenameTruncateFieldsCount) & "</PDFFileOptionsRenameTruncateFieldsCount>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsFolderTruncateFields>" & XMLEncode(m_PDFFileOptionsFolderTruncateFields) & "</PDFFileOptionsFolderTruncateFields>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsFolderTruncateFieldsCount>" & XMLEncode(m_PDFFileOptionsFolderTruncateFieldsCount) & "</PDFFileOptionsFolderTruncateFieldsCount>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsAttachmentsRenameKeywords>" & XMLEncode(m_PDFFileOptionsAttachmentsRenameKeywords) & "</PDFFileOptionsAttachmentsRenameKeywords>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsRenameOverwriteWanted>" & m_PDFFileOptionsRenameOverwriteWanted & "</PDFFileOptionsRenameOverwriteWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsRenameDateFormat>" & XMLEncode(m_PDFFileOptionsRenameDateFormat) & "</PDFFileOptionsRenameDateFormat>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsRenameTimeFormat>" & XMLEncode(m_PDFFileOptionsRenameTimeFormat) & "</PDFFileOptionsRenameTimeFormat>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsFolderWanted>" & m_PDFFileOptionsFolderWanted & "</PDFFileOptionsFolderWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsFolderKeywords>" & XMLEncode(m_PDFFileOptionsFolderKeywords) & "</PDFFileOptionsFolderKeywords>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsFolderPromptForText>" & XMLEncode(m_PDFFileOptionsFolderPromptForText) & "</PDFFileOptionsFolderPromptForText>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsBates>" & XMLEncode(m_PDFFileOptionsBates) & "</PDFFileOptionsBates>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsIncrementBatesAttachments>" & XMLEncode(m_PDFFileOptionsIncrementBatesAttachments) & "</PDFFileOptionsIncrementBatesAttachments>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsFolderDateFormat>" & XMLEncode(m_PDFFileOptionsFolderDateFormat) & "</PDFFileOptionsFolderDateFormat>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsFolderTimeFormat>" & XMLEncode(m_PDFFileOptionsFolderTimeFormat) & "</PDFFileOptionsFolderTimeFormat>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsNativeAttachmentsAlwaysWanted>" & m_PDFFileOptionsNativeAttachmentsAlwaysWanted & "</PDFFileOptionsNativeAttachmentsAlwaysWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsSaveAsPDFFormatWanted>" & m_PDFFileOptionsSaveAsPDFFormatWanted & "</PDFFileOptionsSaveAsPDFFormatWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsSaveAsTIFFormatWanted>" & m_PDFFileOptionsSaveAsTIFFormatWanted & "</PDFFileOptionsSaveAsTIFFormatWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsPromptBeforeFolderSaveWanted>" & m_PDFFileOptionsPromptBeforeFolderSaveWanted & "</PDFFileOptionsPromptBeforeFolderSaveWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsPromptBeforeFolderSaveAttachmentsWanted>" & m_PDFFileOptionsPromptBeforeFolderSaveAttachmentsWanted & "</PDFFileOptionsPromptBeforeFolderSaveAttachmentsWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <PDFFileOptionsPromptBeforeFolderSavePortfolioWanted>" & m_PDFFileOptionsPromptBeforeFolderSavePortfolioWanted & "</PDFFileOptionsPromptBeforeFolderSavePortfolioWanted>" & vbCrLf
 
-        errorInfo = errorInfo & "  <EmailSettingsIncludeHeaderWanted>" & m_emailSettingsIncludeHeaderWanted & "</EmailSettingsIncludeHeaderWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <EmailSettingsHeaderStyle>" & XMLEncode(m_emailSettingsHeaderStyle) & "</EmailSettingsHeaderStyle>" & vbCrLf
-        errorInfo = errorInfo & "  <EmailSettingsPageNumbersWanted>" & m_emailSettingsPageNumbersWanted & "</EmailSettingsPageNumbersWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <EmailSettingsPageNumberPosition>" & XMLEncode(m_emailSettingsPageNumberPosition) & "</EmailSettingsPageNumberPosition>" & vbCrLf
-        errorInfo = errorInfo & "  <EmailSettingsPageNumbersAlignment>" & XMLEncode(m_emailSettingsPageNumbersAlignment) & "</EmailSettingsPageNumbersAlignment>" & vbCrLf
-        errorInfo = errorInfo & "  <EmailSettingsIncludeAccountNameWanted>" & m_emailSettingsIncludeAccountNameWanted & "</EmailSettingsIncludeAccountNameWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <EmailSettingsIncludeHeaderWanted>" & m_emailSettingsIncludeHeaderWanted & "</EmailSettingsIncludeHeaderWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <EmailSettingsHeaderStyle>" & XMLEncode(m_emailSettingsHeaderStyle) & "</EmailSettingsHeaderStyle>" & vbCrLf
+        ruleXML = ruleXML & "  <EmailSettingsPageNumbersWanted>" & m_emailSettingsPageNumbersWanted & "</EmailSettingsPageNumbersWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <EmailSettingsPageNumberPosition>" & XMLEncode(m_emailSettingsPageNumberPosition) & "</EmailSettingsPageNumberPosition>" & vbCrLf
+        ruleXML = ruleXML & "  <EmailSettingsPageNumbersAlignment>" & XMLEncode(m_emailSettingsPageNumbersAlignment) & "</EmailSettingsPageNumbersAlignment>" & vbCrLf
+        ruleXML = ruleXML & "  <EmailSettingsIncludeAccountNameWanted>" & m_emailSettingsIncludeAccountNameWanted & "</EmailSettingsIncludeAccountNameWanted>" & vbCrLf
         ' The paper-size enum is written as its underlying number, as Word defines it, not as a
         ' member name.
-        errorInfo = errorInfo & "  <EmailSettingsPaperSizeLetter>" & m_emailSettingsPaperSizeLetter & "</EmailSettingsPaperSizeLetter>" & vbCrLf
-        errorInfo = errorInfo & "  <EmailSettingsCompressionLevel>" & XMLEncode(m_emailSettingsCompressionLevel) & "</EmailSettingsCompressionLevel>" & vbCrLf
-        errorInfo = errorInfo & "  <EmailSettingsPDFVersion>" & XMLEncode(m_emailSettingsPDFVersion) & "</EmailSettingsPDFVersion>" & vbCrLf
+        ruleXML = ruleXML & "  <EmailSettingsPaperSizeLetter>" & m_emailSettingsPaperSizeLetter & "</EmailSettingsPaperSizeLetter>" & vbCrLf
+        ruleXML = ruleXML & "  <EmailSettingsCompressionLevel>" & XMLEncode(m_emailSettingsCompressionLevel) & "</EmailSettingsCompressionLevel>" & vbCrLf
+        ruleXML = ruleXML & "  <EmailSettingsPDFVersion>" & XMLEncode(m_emailSettingsPDFVersion) & "</EmailSettingsPDFVersion>" & vbCrLf
 
-        errorInfo = errorInfo & "  <PortfolioSettingsPDFPortfolioFileName>" & XMLEncode(m_portfolioSettingsPDFPortfolioFileName) & "</PortfolioSettingsPDFPortfolioFileName>" & vbCrLf
-        errorInfo = errorInfo & "  <PortfolioSettingsPDFPortfolioLayout>" & XMLEncode(m_portfolioSettingsPDFPortfolioLayout) & "</PortfolioSettingsPDFPortfolioLayout>" & vbCrLf
-        errorInfo = errorInfo & "  <PortfolioSettingsPassword>" & XMLEncode(m_portfolioSettingsPassword) & "</PortfolioSettingsPassword>" & vbCrLf
+        ruleXML = ruleXML & "  <PortfolioSettingsPDFPortfolioFileName>" & XMLEncode(m_portfolioSettingsPDFPortfolioFileName) & "</PortfolioSettingsPDFPortfolioFileName>" & vbCrLf
+        ruleXML = ruleXML & "  <PortfolioSettingsPDFPortfolioLayout>" & XMLEncode(m_portfolioSettingsPDFPortfolioLayout) & "</PortfolioSettingsPDFPortfolioLayout>" & vbCrLf
+        ruleXML = ruleXML & "  <PortfolioSettingsPassword>" & XMLEncode(m_portfolioSettingsPassword) & "</PortfolioSettingsPassword>" & vbCrLf
 
-        errorInfo = errorInfo & "  <ActionsMoveToFolderWanted>" & m_actionsMoveToFolderWanted & "</ActionsMoveToFolderWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsMoveToFolderName>" & XMLEncode(m_actionsMoveToFolderName) & "</ActionsMoveToFolderName>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsMoveToFolderEntryId>" & XMLEncode(m_actionsMoveToFolderEntryId) & "</ActionsMoveToFolderEntryId>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsMoveToFolderStoreId>" & XMLEncode(m_actionsMoveToFolderStoreId) & "</ActionsMoveToFolderStoreId>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsExecuteProgramWanted>" & m_actionsExecuteProgramWanted & "</ActionsExecuteProgramWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsExecuteCustomWanted>" & m_actionsExecuteCustomWanted & "</ActionsExecuteCustomWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsExecuteCustom>" & XMLEncode(m_actionsExecuteCustom) & "</ActionsExecuteCustom>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsExecuteBuiltInCommand>" & XMLEncode(m_actionsExecuteBuiltInCommand) & "</ActionsExecuteBuiltInCommand>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsExecuteBuiltInFolder>" & XMLEncode(m_actionsExecuteBuiltInFolder) & "</ActionsExecuteBuiltInFolder>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsCategorySuccessfulWanted>" & m_actionsCategorySuccessfulWanted & "</ActionsCategorySuccessfulWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsCategoriesSuccessful>" & XMLEncode(m_actionsCategoriesSuccessful) & "</ActionsCategoriesSuccessful>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsCategoryFailureWanted>" & m_actionsCategoryFailureWanted & "</ActionsCategoryFailureWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsCategoriesFailure>" & XMLEncode(m_actionsCategoriesFailure) & "</ActionsCategoriesFailure>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsMoveToFolderWanted>" & m_actionsMoveToFolderWanted & "</ActionsMoveToFolderWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsMoveToFolderName>" & XMLEncode(m_actionsMoveToFolderName) & "</ActionsMoveToFolderName>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsMoveToFolderEntryId>" & XMLEncode(m_actionsMoveToFolderEntryId) & "</ActionsMoveToFolderEntryId>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsMoveToFolderStoreId>" & XMLEncode(m_actionsMoveToFolderStoreId) & "</ActionsMoveToFolderStoreId>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsExecuteProgramWanted>" & m_actionsExecuteProgramWanted & "</ActionsExecuteProgramWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsExecuteCustomWanted>" & m_actionsExecuteCustomWanted & "</ActionsExecuteCustomWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsExecuteCustom>" & XMLEncode(m_actionsExecuteCustom) & "</ActionsExecuteCustom>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsExecuteBuiltInCommand>" & XMLEncode(m_actionsExecuteBuiltInCommand) & "</ActionsExecuteBuiltInCommand>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsExecuteBuiltInFolder>" & XMLEncode(m_actionsExecuteBuiltInFolder) & "</ActionsExecuteBuiltInFolder>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsCategorySuccessfulWanted>" & m_actionsCategorySuccessfulWanted & "</ActionsCategorySuccessfulWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsCategoriesSuccessful>" & XMLEncode(m_actionsCategoriesSuccessful) & "</ActionsCategoriesSuccessful>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsCategoryFailureWanted>" & m_actionsCategoryFailureWanted & "</ActionsCategoryFailureWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsCategoriesFailure>" & XMLEncode(m_actionsCategoriesFailure) & "</ActionsCategoriesFailure>" & vbCrLf
         ' The post-processing code is written as a bare integer. See the field declaration for the
         ' values.
-        errorInfo = errorInfo & "  <ActionsPostProcessEmail>" & m_actionsPostProcessEmail & "</ActionsPostProcessEmail>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsPrintWanted>" & m_actionsPrintWanted & "</ActionsPrintWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsAutoPrintProRule>" & XMLEncode(m_actionsAutoPrintProRule) & "</ActionsAutoPrintProRule>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsWatermarkFooterWanted>" & m_actionsWatermarkFooterWanted & "</ActionsWatermarkFooterWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsWatermarkFooterLeft>" & XMLEncode(m_actionsWatermarkFooterLeft) & "</ActionsWatermarkFooterLeft>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsWatermarkFooterCenter>" & XMLEncode(m_actionsWatermarkFooterCenter) & "</ActionsWatermarkFooterCenter>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsWatermarkFooterRight>" & XMLEncode(m_actionsWatermarkFooterRight) & "</ActionsWatermarkFooterRight>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsWatermarkFooterFont>" & XMLEncode(m_actionsWatermarkFooterFont) & "</ActionsWatermarkFooterFont>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsWatermarkFooterFontSize>" & XMLEncode(m_actionsWatermarkFooterFontSize) & "</ActionsWatermarkFooterFontSize>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsWatermarkFooterCustomText1>" & XMLEncode(m_actionsWatermarkFooterCustomText1) & "</ActionsWatermarkFooterCustomText1>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsWatermarkFooterCustomText2>" & XMLEncode(m_actionsWatermarkFooterCustomText2) & "</ActionsWatermarkFooterCustomText2>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsWatermarkFooterFontBold>" & m_actionsWatermarkFooterFontBold & "</ActionsWatermarkFooterFontBold>" & vbCrLf
-        errorInfo = errorInfo & "  <ActionsWatermarkFooterFontItalic>" & m_actionsWatermarkFooterFontItalic & "</ActionsWatermarkFooterFontItalic>" & vbCrLf
-        errorInfo = errorInfo & "  <ExceptionsMoveWanted>" & m_exceptionsMoveWanted & "</ExceptionsMoveWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <ExceptionsMoveToFolderName>" & XMLEncode(m_exceptionsMoveToFolderName) & "</ExceptionsMoveToFolderName>" & vbCrLf
-        errorInfo = errorInfo & "  <ExceptionsMoveToFolderEntryId>" & XMLEncode(m_exceptionsMoveToFolderEntryId) & "</ExceptionsMoveToFolderEntryId>" & vbCrLf
-        errorInfo = errorInfo & "  <ExceptionsMoveToFolderStoreId>" & XMLEncode(m_exceptionsMoveToFolderStoreId) & "</ExceptionsMoveToFolderStoreId>" & vbCrLf
-        errorInfo = errorInfo & "  <ExceptionsIncludeFailedAttachmentsWanted>" & m_exceptionsIncludeFailedAttachmentsWanted & "</ExceptionsIncludeFailedAttachmentsWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsPostProcessEmail>" & m_actionsPostProcessEmail & "</ActionsPostProcessEmail>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsPrintWanted>" & m_actionsPrintWanted & "</ActionsPrintWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsAutoPrintProRule>" & XMLEncode(m_actionsAutoPrintProRule) & "</ActionsAutoPrintProRule>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsWatermarkFooterWanted>" & m_actionsWatermarkFooterWanted & "</ActionsWatermarkFooterWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsWatermarkFooterLeft>" & XMLEncode(m_actionsWatermarkFooterLeft) & "</ActionsWatermarkFooterLeft>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsWatermarkFooterCenter>" & XMLEncode(m_actionsWatermarkFooterCenter) & "</ActionsWatermarkFooterCenter>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsWatermarkFooterRight>" & XMLEncode(m_actionsWatermarkFooterRight) & "</ActionsWatermarkFooterRight>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsWatermarkFooterFont>" & XMLEncode(m_actionsWatermarkFooterFont) & "</ActionsWatermarkFooterFont>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsWatermarkFooterFontSize>" & XMLEncode(m_actionsWatermarkFooterFontSize) & "</ActionsWatermarkFooterFontSize>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsWatermarkFooterCustomText1>" & XMLEncode(m_actionsWatermarkFooterCustomText1) & "</ActionsWatermarkFooterCustomText1>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsWatermarkFooterCustomText2>" & XMLEncode(m_actionsWatermarkFooterCustomText2) & "</ActionsWatermarkFooterCustomText2>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsWatermarkFooterFontBold>" & m_actionsWatermarkFooterFontBold & "</ActionsWatermarkFooterFontBold>" & vbCrLf
+        ruleXML = ruleXML & "  <ActionsWatermarkFooterFontItalic>" & m_actionsWatermarkFooterFontItalic & "</ActionsWatermarkFooterFontItalic>" & vbCrLf
+        ruleXML = ruleXML & "  <ExceptionsMoveWanted>" & m_exceptionsMoveWanted & "</ExceptionsMoveWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <ExceptionsMoveToFolderName>" & XMLEncode(m_exceptionsMoveToFolderName) & "</ExceptionsMoveToFolderName>" & vbCrLf
+        ruleXML = ruleXML & "  <ExceptionsMoveToFolderEntryId>" & XMLEncode(m_exceptionsMoveToFolderEntryId) & "</ExceptionsMoveToFolderEntryId>" & vbCrLf
+        ruleXML = ruleXML & "  <ExceptionsMoveToFolderStoreId>" & XMLEncode(m_exceptionsMoveToFolderStoreId) & "</ExceptionsMoveToFolderStoreId>" & vbCrLf
+        ruleXML = ruleXML & "  <ExceptionsIncludeFailedAttachmentsWanted>" & m_exceptionsIncludeFailedAttachmentsWanted & "</ExceptionsIncludeFailedAttachmentsWanted>" & vbCrLf
 
-        errorInfo = errorInfo & "  <CustomActionsWanted>" & m_CustomActionsWanted & "</CustomActionsWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <CustomActionsDebuggingWanted>" & m_CustomActionsDebuggingWanted & "</CustomActionsDebuggingWanted>" & vbCrLf
-        errorInfo = errorInfo & "  <CustomActionsURL>" & XMLEncode(m_CustomActionsURL) & "</CustomActionsURL>" & vbCrLf
-        errorInfo = errorInfo & "  <CustomActionsInsertClaimURL>" & XMLEncode(m_CustomActionsInsertClaimURL) & "</CustomActionsInsertClaimURL>" & vbCrLf
-        errorInfo = errorInfo & "  <CustomActionsSystemID>" & XMLEncode(m_CustomActionsSystemID) & "</CustomActionsSystemID>" & vbCrLf
-        errorInfo = errorInfo & "  <CustomActionsUserID>" & XMLEncode(m_CustomActionsUserID) & "</CustomActionsUserID>" & vbCrLf
-        errorInfo = errorInfo & "  <CustomActionsPassword>" & XMLEncode(m_CustomActionsPassword) & "</CustomActionsPassword>" & vbCrLf
-        errorInfo = errorInfo & "  <CustomActionsErrorEmailAddress>" & XMLEncode(m_CustomActionsErrorEmailAddress) & "</CustomActionsErrorEmailAddress>" & vbCrLf
+        ruleXML = ruleXML & "  <CustomActionsWanted>" & m_CustomActionsWanted & "</CustomActionsWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <CustomActionsDebuggingWanted>" & m_CustomActionsDebuggingWanted & "</CustomActionsDebuggingWanted>" & vbCrLf
+        ruleXML = ruleXML & "  <CustomActionsURL>" & XMLEncode(m_CustomActionsURL) & "</CustomActionsURL>" & vbCrLf
+        ruleXML = ruleXML & "  <CustomActionsInsertClaimURL>" & XMLEncode(m_CustomActionsInsertClaimURL) & "</CustomActionsInsertClaimURL>" & vbCrLf
+        ruleXML = ruleXML & "  <CustomActionsSystemID>" & XMLEncode(m_CustomActionsSystemID) & "</CustomActionsSystemID>" & vbCrLf
+        ruleXML = ruleXML & "  <CustomActionsUserID>" & XMLEncode(m_CustomActionsUserID) & "</CustomActionsUserID>" & vbCrLf
+        ruleXML = ruleXML & "  <CustomActionsPassword>" & XMLEncode(m_CustomActionsPassword) & "</CustomActionsPassword>" & vbCrLf
+        ruleXML = ruleXML & "  <CustomActionsErrorEmailAddress>" & XMLEncode(m_CustomActionsErrorEmailAddress) & "</CustomActionsErrorEmailAddress>" & vbCrLf
 
-        errorInfo = errorInfo & "</Rule>" & vbCrLf
-        AsXML = errorInfo
+        ruleXML = ruleXML & "</Rule>" & vbCrLf
+        AsXML = ruleXML
 
         Exit Function
 
