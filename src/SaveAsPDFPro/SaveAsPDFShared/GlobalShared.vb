@@ -435,7 +435,7 @@ exception:
       Dim newFileName As String = ""
       Dim RDOAddress As RDOAddressEntry
       Dim newRDORecipients As RDORecipients
-      Dim emails As String
+      Dim fieldText As String
       Dim i As Integer
       Dim MaxLength As Integer
       ' MaxLength limits only the recipient lists, subject and topic; the full name has its own
@@ -672,48 +672,48 @@ exception:
       lastLineNumber = 22
       If InStr(1, RenameKeywords, "<subject>", vbTextCompare) Then
         lastLineNumber = 24
-        emails = myRDOEmail.Subject()
+        fieldText = myRDOEmail.Subject()
         lastLineNumber = 26
-        If emails = "" Then
-          emails = "[no email subject]"
+        If fieldText = "" Then
+          fieldText = "[no email subject]"
         Else
           lastLineNumber = 28
-          emails = YSUtil_MakeValidFileName(emails)
-          If emails = "" Then
-            emails = "[no email subject]"
+          fieldText = YSUtil_MakeValidFileName(fieldText)
+          If fieldText = "" Then
+            fieldText = "[no email subject]"
           End If
 
           lastLineNumber = 30
           ' Cut to MaxLength - 1 characters, e.g. 249 when MaxLength is 250. An empty subject, or
           ' one that cleans to nothing, becomes "[no email subject]".
-          If emails.Length > MaxLength Then
-            emails = emails.Substring(0, MaxLength - 1)
+          If fieldText.Length > MaxLength Then
+            fieldText = fieldText.Substring(0, MaxLength - 1)
           End If
         End If
 
-        WriteToLog("RenameIt", "Subject: " & emails)
+        WriteToLog("RenameIt", "Subject: " & fieldText)
 
-        RenameKeywords = Replace(RenameKeywords, "<subject>", emails, 1, , vbTextCompare)
+        RenameKeywords = Replace(RenameKeywords, "<subject>", fieldText, 1, , vbTextCompare)
       End If
 
       If InStr(1, RenameKeywords, "<conversation topic>", vbTextCompare) Then
         lastLineNumber = 16
-        emails = myRDOEmail.ConversationTopic
-        If emails = "" Then
-          emails = "[no email subject]"
+        fieldText = myRDOEmail.ConversationTopic
+        If fieldText = "" Then
+          fieldText = "[no email subject]"
         Else
           lastLineNumber = 28
-          emails = YSUtil_MakeValidFileName(emails)
-          If emails = "" Then
-            emails = "[no email subject]"
+          fieldText = YSUtil_MakeValidFileName(fieldText)
+          If fieldText = "" Then
+            fieldText = "[no email subject]"
           End If
 
           lastLineNumber = 30
-          If emails.Length > MaxLength Then
-            emails = emails.Substring(0, MaxLength - 1)
+          If fieldText.Length > MaxLength Then
+            fieldText = fieldText.Substring(0, MaxLength - 1)
           End If
         End If
-        RenameKeywords = Replace(RenameKeywords, "<conversation topic>", emails, 1, , vbTextCompare)
+        RenameKeywords = Replace(RenameKeywords, "<conversation topic>", fieldText, 1, , vbTextCompare)
       End If
 
       lastLineNumber = 32
@@ -721,8 +721,8 @@ exception:
 
         number = RenameKeywords.IndexOf("<append attachment name>", StringComparison.OrdinalIgnoreCase)
         If number <> -1 Then
-          emails = Path.GetFileNameWithoutExtension(attachmentName)
-          name = YSUtil_MakeValidFileName(emails)
+          fieldText = Path.GetFileNameWithoutExtension(attachmentName)
+          name = YSUtil_MakeValidFileName(fieldText)
 
           WriteToLog("RenameIt", "Replacement attachment save: " & name)
 
@@ -734,8 +734,8 @@ exception:
       If attachmentName <> "" Then
         number = RenameKeywords.IndexOf("<attachment name no ext>", StringComparison.OrdinalIgnoreCase)
         If number <> -1 Then
-          emails = Path.GetFileNameWithoutExtension(attachmentName)
-          name = YSUtil_MakeValidFileName(emails)
+          fieldText = Path.GetFileNameWithoutExtension(attachmentName)
+          name = YSUtil_MakeValidFileName(fieldText)
 
           WriteToLog("RenameIt", "Replacement attachment save: " & name)
           RenameKeywords = Replace(RenameKeywords, "<attachment name no ext>", name, 1, , vbTextCompare)
