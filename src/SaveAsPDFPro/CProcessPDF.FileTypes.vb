@@ -22,8 +22,6 @@ Partial Public Class CProcessPDF
 
 
 
-#Region "Partial Statements"
-#End Region
 
     ''' <summary>
     ''' Reads an Excel file and return the last column
