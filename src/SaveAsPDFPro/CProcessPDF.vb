@@ -125,12 +125,9 @@ Namespace SaveAsPDFPro
 
         If ProcessInfo.Rule.CustomActionsWanted Then
 
-          Dim SoapServer As String = String.Empty
-          Dim RuleBook As String = String.Empty
           Dim sRptTimestamp As Date
           Dim sClaimNumber As String = String.Empty
           Dim serviceMessage As String = String.Empty
-          Dim xmlSent As String = String.Empty
           Dim serverClaimNumber As String = String.Empty
 
           sRptTimestamp = myRDOEmail.ReceivedTime.ToString
@@ -173,11 +170,9 @@ Namespace SaveAsPDFPro
             If System.IO.File.Exists(sEmailCopy) Then System.IO.File.Delete(sEmailCopy)
             myRDOEmail.SaveAs(sEmailCopy, saveAsType)
 
-            Dim shareName As String = sEmailCopy 'The email file.
-
             ' The loop polls IsDone every 200 ms until the saved copy is ready to be sent.
             ' DoEvents keeps the form pumping messages while it waits.
-            While Not IsDone(shareName)
+            While Not IsDone(sEmailCopy)
               Application.DoEvents()
               'Light weight sleep.
               Thread.Sleep(200)

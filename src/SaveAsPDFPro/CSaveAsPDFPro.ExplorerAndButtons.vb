@@ -316,7 +316,6 @@ L0:
         olFolder.StoreId = objFolder.StoreID
 
         Stage = 16
-        Dim iFlagForSucess As Boolean = False
         Dim iPreviousAttachmentNumber As Integer
 
         ' This starts at the highest index because the loop below counts down, so the first item

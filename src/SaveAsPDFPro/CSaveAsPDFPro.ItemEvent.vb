@@ -202,7 +202,6 @@ Err_:
                         If Not GlobalShared.CheckForInvaildDomain(myRule.ConditionToValue, myRDOMail) Then isAMatch = False
                         If isAMatch = True Then 'should have a legit To address
                             Dim rxSubject As New System.Text.RegularExpressions.Regex(myRule.ConditionSubjectValue, RegexOptions.IgnoreCase)
-                            Dim match1 As Boolean = rxSubject.IsMatch(myRDOMail.Subject)
                             Dim matchValue As System.Text.RegularExpressions.Match = rxSubject.Match(myRDOMail.Subject)
                             myRule.PDFFileOptionsRenameKeywords = matchValue.Value
                         End If
