@@ -699,12 +699,12 @@ PROC_ERR:
                                 ' m_CheckFolderList is True. It is cleared at the end of a
                                 ' successful read, so the check runs during one load.
                                 If m_CheckFolderList = True Then
-                                    Dim bFitIt As Boolean = False
-                                    CheckAndFixFolder(monitorFolder, bFitIt, thisRule.Tag)
+                                    Dim bFixedIt As Boolean = False
+                                    CheckAndFixFolder(monitorFolder, bFixedIt, thisRule.Tag)
 
                                     ' Corrected ids are only held in memory. Setting m_SaveRules
                                     ' makes Load write them back once reading is done.
-                                    If bFitIt = True Then
+                                    If bFixedIt = True Then
                                         m_SaveRules = True
                                     End If
                                 End If
@@ -973,14 +973,14 @@ PROC_ERR:
         YSUtil_MsgBox(strMsg, MsgBoxResult.Ok, "SaveAsPDFPro.GetXMLFileVersion")
     End Function
 
-    Private Function CheckAndFixFolder(ByVal myFolder As COutlookFolder, ByRef FitIt As Boolean _
+    Private Function CheckAndFixFolder(ByVal myFolder As COutlookFolder, ByRef FixedIt As Boolean _
                                        , ByVal Tag As String) As Boolean
         On Error GoTo PROC_ERR
         Dim strAppTitle As String = YSUtil_GetAppTitle()
         Dim FullPath As String = myFolder.FullPathName
         Dim rdoFolder As Redemption.RDOFolder
 
-        ' An empty path is never looked up and returns False without touching FitIt.
+        ' An empty path is never looked up and returns False without touching FixedIt.
         If FullPath.Length = 0 Then 'if we somehoww ended up here but we're looking at an ad in a dialog and not our full list, then skip
             Exit Function
         End If
@@ -1004,9 +1004,9 @@ PROC_ERR:
                     ' is why the caller adds the folder to its lists only after this call.
                     myFolder.EntryId = rdoFolder.EntryID
                     myFolder.StoreId = rdoFolder.StoreID
-                    ' FitIt is only ever set to True here, never cleared, so the caller starts
-                    ' with False. A missing folder leaves FitIt and the stored ids unchanged.
-                    FitIt = True
+                    ' FixedIt is only ever set to True here, never cleared, so the caller starts
+                    ' with False. A missing folder leaves FixedIt and the stored ids unchanged.
+                    FixedIt = True
 
                 End If
             Else

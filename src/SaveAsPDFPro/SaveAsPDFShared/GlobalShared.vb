@@ -1111,8 +1111,8 @@ exception:
 
     Dim i As Integer
     For i = 0 To myEmailRecipientsString.Count - 1
-      Dim InvaildAddress As String = myEmailRecipientsString(i)
-      If InvaildAddress.Contains(Domain) Then
+      Dim recipientAddress As String = myEmailRecipientsString(i)
+      If recipientAddress.Contains(Domain) Then
         CheckForInvaildDomain = False
       Else
         CheckForInvaildDomain = True
