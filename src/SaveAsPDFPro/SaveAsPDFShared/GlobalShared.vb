@@ -97,6 +97,7 @@ Public Module GlobalShared
   Public m_GetUniqueFileNameSeparator As String = "-"
   Public m_FolderPromptForText As Boolean
   Public m_DialogPromptForText As frmPromptForText
+  Private ReadOnly PromptForTextLock As New Object
   Public m_rdoSession As RDOSession
   Public m_CheckFolderList As Boolean = True
   Public m_CheckedFolderList As New List(Of String)
@@ -989,9 +990,10 @@ exception:
 
       lastLineNumber = 22
       If InStr(1, RenameKeywords, "<prompt for text>", vbTextCompare) Then
-        ' m_DialogPromptForText is shared, so wait for another caller's dialog to go away before
-        ' opening one. DoEvents keeps messages pumping, and the short sleep stops the wait from
-        ' busy-spinning.
+        ' m_DialogPromptForText and m_FolderPromptForText are shared by the workers, so only one at a
+        ' time may wait, ask or reuse the text. DoEvents keeps messages pumping, and the short sleep
+        ' stops the wait from busy-spinning.
+        SyncLock PromptForTextLock
         While m_DialogPromptForText IsNot Nothing
           Application.DoEvents()
           Threading.Thread.Sleep(10)
@@ -1031,6 +1033,7 @@ exception:
           WriteToLog("FoldersFromData", "Prompt For Text: " & newString)
           RenameKeywords = Replace(RenameKeywords, "<prompt for text>", newString, 1, , vbTextCompare)
         End If
+        End SyncLock
 
       End If
 
